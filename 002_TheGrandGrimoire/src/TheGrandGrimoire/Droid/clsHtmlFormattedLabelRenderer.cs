@@ -1,0 +1,45 @@
+using TheGrandGrimoire.Droid;
+using Xamarin.Forms;
+using Xamarin.Forms.Platform.Android;
+using ErrorReport.Droid;
+using Android.Text;
+using Android.Content;
+
+[assembly: ExportRenderer(typeof(HtmlLabel), typeof(clsHtmlFormattedLabelRenderer))]
+namespace TheGrandGrimoire.Droid
+{
+    /// <summary>
+    /// Label renderer for HtmlLabel that converts HTML source into styled Android text.
+    /// </summary>
+    public class clsHtmlFormattedLabelRenderer : LabelRenderer
+    {
+        // Fields
+        ErrorReportService mersError = new ErrorReportService();
+        /// <summary>
+        /// Initializes a new instance of the <see cref="clsHtmlFormattedLabelRenderer"/> class.
+        /// </summary>
+        /// <param name="context">context.</param>
+        public clsHtmlFormattedLabelRenderer(Context context) : base(context)
+        {
+            AutoPackage = false;
+        }
+
+        /// <summary>
+        /// Converts to rendered HTML string.
+        /// </summary>
+        /// <returns>Rendered HTML string.</returns>
+        /// <param name="source">HTML sourced string.</param>
+        #pragma warning disable 618
+        ISpanned FromHtml(string source)
+        {
+            // API 24 added the overload that takes flags. Older versions use the single-argument
+            // call, which is obsolete, so warning 618 is disabled.
+            if ((int)Android.OS.Build.VERSION.SdkInt >= 24)
+            {
+                return Android.Text.Html.FromHtml(source, FromHtmlOptions.ModeLegacy);
+            }
+            return Android.Text.Html.FromHtml(source);
+        }
+        #pragma warning restore 618
+    }
+}
