@@ -15,6 +15,8 @@ Public Class App
     Public Shared PrivacyPolicy As String
     Public Shared SubscriptionInfo As String
 
+    Public Const BLINKER_REGULAR As String = "Blinker-Regular.ttf#Blinker"
+
     Public Sub New()
 
         MainPage = New frmSplashScreen

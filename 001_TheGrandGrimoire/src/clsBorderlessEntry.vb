@@ -1,6 +1,6 @@
 Imports Xamarin.Forms
 
-Public Class clsBorderlessEntry
+Partial Public Class clsBorderlessEntry
 
     Inherits Entry
 

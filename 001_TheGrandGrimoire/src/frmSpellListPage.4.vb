@@ -8,12 +8,6 @@ Imports TheGrandGrimoire.ListViewEx
 Partial Public Class frmSpellListPage
     Inherits ContentPage
 
-    Private miFavoritesCheckedCount As Integer
-    Private miFavoritesSpellDeleteCheckedCount As Integer
-    Private imgFavSpellDelete As Image
-    Private imgFavBackButton As Image
-    Private WithEvents txtISPPETo As Entry
-
 #Region "Shared Events"
 
     Private Sub btnCancelSpellSearch_Clicked(sender As Object, e As EventArgs) Handles btnCancelSpellSearch.Clicked

@@ -185,6 +185,58 @@ Partial Public Class frmSpellListPage
         End Try
     End Sub
 
+    Private Sub PageAppeared(sender As Object, e As EventArgs)
+        Try
+            ' Back from the help page: put back the filters and name that imgHelp_Tapped saved.
+            If gbHelpPageNavigate Then
+                pkrSpellLevel.SelectedIndex = giLevlIndex
+                If geSpellFormat <> SpellFormats.eRifts Then pkrClass.SelectedIndex = giClassIndex
+                pkrSchool.SelectedIndex = giSchoolIndex
+                txtNameValue.Text = gsCustomSearch
+                gbHelpPageNavigate = False
+            End If
+        Catch ex As Exception
+            CriticalError(ex)
+        End Try
+    End Sub
+
+    Private Sub AddSpellsToFavorites(sender As Object, e As Object)
+        Try
+            ' With one list the spells go straight to it; otherwise the hidden picker asks which list.
+            If pkrSelectFavChar.Items.Count = 1 Then
+                AddSpellstoFavsList(0)
+            Else
+                pkrSelectFavChar.Focus()
+            End If
+        Catch ex As Exception
+            CriticalError(ex)
+        End Try
+    End Sub
+
+    Private Sub FavSpellBack(sender As Object, e As Object)
+        Try
+            scvFavSpellInfo.IsVisible = False
+            imgFavBackButton.IsVisible = False
+            lvwFavSpellList.IsVisible = True
+        Catch ex As Exception
+            CriticalError(ex)
+        End Try
+    End Sub
+
+    Private Sub EditFavoriteName(sender As Object, e As Object)
+        Try
+            mbEditFavName = True
+            InputBox("What is the new name of your favorite list?", pkrFavoritesList.SelectedItem.ToString.Replace("`", "'"))
+        Catch ex As Exception
+            CriticalError(ex)
+        End Try
+    End Sub
+
+    Private Sub chkSpells_CheckChanged(sender As Object, e As CheckedChangedEventArgs)
+        ' The check box's ClassId carries the same "lblSpellList" + key tag as a list row.
+        lvwSpellList_ItemChceck(e.Value, CType(sender, CheckBox).ClassId)
+    End Sub
+
     Private Structure Classes
         Dim sClassName As String
         Dim lLkey As Long

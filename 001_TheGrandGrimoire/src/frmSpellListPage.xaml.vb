@@ -5,16 +5,6 @@ Partial Public Class frmSpellListPage
     Inherits ContentPage
 
 
-#Region "Member Variables"
-    Private mdblFontResize As Double
-    Private msCategorySearch() As String
-    Private imgClearFields As Image
-    Private imgClearFieldsAnimate As Image
-    Private imgAddSpellsToFav As Image
-    Private imgSortClass As Image
-    Private lblSortByClass As Label
-#End Region
-
 #Region "Form Methods"
     ''' <summary>
     ''' Fills the level, class and school pickers. Item 0 of each picker is a header that means no

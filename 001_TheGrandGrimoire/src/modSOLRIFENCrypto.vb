@@ -19,3 +19,17 @@ Module modSOLRIFENCrypto
     End Sub
 
 End Module
+
+''' <summary>
+''' Stand-in for the spell description decryption: the stored descriptions are hidden from a reader
+''' and the key is a placeholder, so Decrypt hands the stored text back unchanged.
+''' </summary>
+Public Class clsSOLRIFENCrypto
+
+    Public Function Decrypt(sText As String, sKey As String) As String
+
+        Return sText
+
+    End Function
+
+End Class

@@ -17,6 +17,10 @@ Public Module modTheGrandGrimoire
     Public Const ENCRYPT_KEY As String = "YOUR_ENCRYPTION_KEY"
     Public Const CUST_BACKGROUND_KEY As Integer = 6
 
+    Public Enum FavoritesBackground
+        eCustomBackground = CUST_BACKGROUND_KEY
+    End Enum
+
     Public Enum SpellFormats
         eDnd35 = 1
         eWorldOfWarcraft = 2
@@ -206,7 +210,7 @@ Public Module modTheGrandGrimoire
 
             i = sEmailAddress.IndexOf("@")
 
-            If sEmailAddress.IndexOf(".", i) = 0 Then
+            If sEmailAddress.IndexOf(".", i) = i + 1 Then
                 IsValidEmail = "Invalid Email format - invalid internet provider name."
                 Exit Function
             End If

@@ -1,0 +1,5 @@
+Namespace DeviceInfo
+    Public Interface clsIDevice
+        Function GetIdentifier() As String
+    End Interface
+End Namespace
