@@ -6,6 +6,7 @@ using Android.App;
 using Android.Content;
 using Android.Content.PM;
 
+[assembly: Xamarin.Forms.Dependency(typeof(AppVersion.Droid.VersionService))]
 namespace AppVersion.Droid
 {
     /// <summary>

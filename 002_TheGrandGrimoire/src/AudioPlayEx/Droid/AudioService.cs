@@ -3,6 +3,7 @@ using Android.Media;
 using ErrorReport.Droid;
 using Xamarin.Forms;
 
+[assembly: Xamarin.Forms.Dependency(typeof(AudioPlayEx.Droid.AudioService))]
 namespace AudioPlayEx.Droid
 {
     public class AudioService:TheGrandGrimoire.AudioPlayEx.clsIAudio

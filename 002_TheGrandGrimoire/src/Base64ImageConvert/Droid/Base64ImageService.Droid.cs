@@ -7,6 +7,7 @@ using Android.App;
 using System.IO;
 
 
+[assembly: Xamarin.Forms.Dependency(typeof(Base64ImageConvert.Droid.Base64ImageService))]
 namespace Base64ImageConvert.Droid
 {
     /// <summary>

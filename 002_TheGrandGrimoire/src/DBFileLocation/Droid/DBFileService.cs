@@ -10,6 +10,7 @@ using Android.App;
 using Android.Content;
 using TheGrandGrimoire.DBFileLocation;
 
+[assembly: Xamarin.Forms.Dependency(typeof(DBFileLocation.Droid.DBFileService))]
 namespace DBFileLocation.Droid
 {
     /// <summary>

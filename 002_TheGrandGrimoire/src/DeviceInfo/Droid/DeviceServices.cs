@@ -1,6 +1,7 @@
 using Android.Provider;
 using TheGrandGrimoire.DeviceInfo;
 
+[assembly: Xamarin.Forms.Dependency(typeof(DeviceInfo.Droid.DeviceServices))]
 namespace DeviceInfo.Droid
 {
     public class DeviceServices : clsIDevice

@@ -14,6 +14,7 @@ using ContextWrapper = Android.Content.ContextWrapper;
 using Debug = System.Diagnostics.Debug;
 using System.Net;
 
+[assembly: Xamarin.Forms.Dependency(typeof(ErrorReport.Droid.ErrorReportService))]
 namespace ErrorReport.Droid
 {
     /// <summary>

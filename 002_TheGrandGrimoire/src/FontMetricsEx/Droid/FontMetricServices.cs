@@ -4,6 +4,7 @@ using ErrorReport.Droid;
 using TheGrandGrimoire.FontMetricsEx;
 using Xamarin.Forms;
 
+[assembly: Xamarin.Forms.Dependency(typeof(FontMetricsEx.Droid.FontMetricServices))]
 namespace FontMetricsEx.Droid
 {
     /// <summary>

@@ -8,6 +8,7 @@ using TheGrandGrimoire.Droid;
 using ErrorReport.Droid;
 using Android.Content.Res;
 
+[assembly: Xamarin.Forms.Dependency(typeof(GalleryPicker.Droid.PicturePickerService))]
 namespace GalleryPicker.Droid
 {
     /// <summary>

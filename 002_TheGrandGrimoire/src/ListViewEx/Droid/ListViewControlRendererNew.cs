@@ -7,6 +7,7 @@ using System;
 using TheGrandGrimoire.ListViewEx;
 using Xamarin.Forms.Platform.Android;
 
+[assembly: ExportRenderer(typeof(ListViewControl), typeof(ListViewEx.Droid.ListViewControlRenderer))]
 namespace ListViewEx.Droid
 {
     /// <summary>

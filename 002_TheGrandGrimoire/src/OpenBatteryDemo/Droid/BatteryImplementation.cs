@@ -5,6 +5,7 @@ using Android.Net;
 using Android.OS;
 using Android.App;
 
+[assembly: Xamarin.Forms.Dependency(typeof(OpenBatteryDemo.Droid.BatteryImplementation))]
 namespace OpenBatteryDemo.Droid
 {
     /// <summary>

@@ -3,6 +3,7 @@ using Android.Content;
 using ErrorReport.Droid;
 using Android.App;
 
+[assembly: Xamarin.Forms.Dependency(typeof(RegistryEditor.Droid.RegistryService))]
 namespace RegistryEditor.Droid
 {
     /// <summary>

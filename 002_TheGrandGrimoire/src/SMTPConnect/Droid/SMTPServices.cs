@@ -4,6 +4,7 @@ using System.Net;
 using System.Net.Mail;
 using TheGrandGrimoire.SMTPConnect;
 
+[assembly: Xamarin.Forms.Dependency(typeof(SMTPConnect.Droid.SMTPServices))]
 namespace SMTPConnect.Droid
 {
     /// <summary>

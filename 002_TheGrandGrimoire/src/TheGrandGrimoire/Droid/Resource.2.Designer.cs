@@ -6,6 +6,8 @@ namespace TheGrandGrimoire.Droid {
 
         public partial class Style {
 
+            public const int MyTheme = 2131820550;
+
             static Style() {
                 Android.Runtime.ResourceIdManager.UpdateIdValues();
             }

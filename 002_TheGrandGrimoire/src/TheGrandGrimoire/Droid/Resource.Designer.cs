@@ -6,5 +6,15 @@ namespace TheGrandGrimoire.Droid {
         static Resource() {
             global::Android.Runtime.ResourceIdManager.UpdateIdValues();
         }
+
+        public partial class Layout {
+
+            public const int Tabbar = 2131492864;
+
+            public const int Toolbar = 2131492865;
+
+            private Layout() {
+            }
+        }
     }
 }

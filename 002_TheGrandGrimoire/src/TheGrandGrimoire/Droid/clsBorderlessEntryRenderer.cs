@@ -9,7 +9,7 @@ using TheGrandGrimoire.Droid;
 using Xamarin.Forms;
 using Xamarin.Forms.Platform.Android;
 
-[assembly: ExportRenderer(typeof(clsBorderlessEntry), typeof(clsBorderlessEntryRenderer))]
+[assembly: ExportRenderer(typeof(TheGrandGrimoire.clsBorderlessEntry), typeof(clsBorderlessEntryRenderer))]
 namespace TheGrandGrimoire.Droid
 {
     /// <summary>

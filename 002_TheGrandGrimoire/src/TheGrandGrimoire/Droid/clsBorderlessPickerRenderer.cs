@@ -10,7 +10,7 @@ using TheGrandGrimoire.Droid;
 using Xamarin.Forms.Platform.Android;
 using Xamarin.Forms;
 
-[assembly: ExportRenderer(typeof(clsBorderlessPicker), typeof(clsBorderlessPickerRenderer))]
+[assembly: ExportRenderer(typeof(TheGrandGrimoire.clsBorderlessPicker), typeof(clsBorderlessPickerRenderer))]
 namespace TheGrandGrimoire.Droid
 {
     /// <summary>

@@ -5,7 +5,7 @@ using ErrorReport.Droid;
 using Android.Text;
 using Android.Content;
 
-[assembly: ExportRenderer(typeof(HtmlLabel), typeof(clsHtmlFormattedLabelRenderer))]
+[assembly: ExportRenderer(typeof(TheGrandGrimoire.HtmlFormattedLabelXamForms.clsHtmlFormattedLabel), typeof(clsHtmlFormattedLabelRenderer))]
 namespace TheGrandGrimoire.Droid
 {
     /// <summary>
@@ -22,6 +22,19 @@ namespace TheGrandGrimoire.Droid
         public clsHtmlFormattedLabelRenderer(Context context) : base(context)
         {
             AutoPackage = false;
+        }
+
+        /// <summary>
+        /// Shows the element's HTML source as rendered text.
+        /// </summary>
+        protected override void OnElementChanged(ElementChangedEventArgs<Label> e)
+        {
+            base.OnElementChanged(e);
+
+            if (e.NewElement != null)
+            {
+                Control.SetText(FromHtml(Element.Text), Android.Widget.TextView.BufferType.Spannable);
+            }
         }
 
         /// <summary>

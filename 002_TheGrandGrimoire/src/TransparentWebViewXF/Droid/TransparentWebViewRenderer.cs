@@ -5,6 +5,7 @@ using System;
 using Xamarin.Forms;
 using Xamarin.Forms.Platform.Android;
 
+[assembly: ExportRenderer(typeof(TheGrandGrimoire.TransparentWebViewXamForms.clsTransparentWebView), typeof(TransparentWebViewXF.Droid.TransparentWebViewRenderer))]
 namespace TransparentWebViewXF.Droid
 {
     public class TransparentWebViewRenderer : WebViewRenderer

@@ -55,22 +55,22 @@ namespace MeetupManager.Droid.PlatformSpecific
 
                     switch (base.Element.Size)
                     {
-                        case AdControlView.Sizes.Banner:
+                        case AdControlView.Sizes.Standardbanner:
                             madView.AdSize = AdSize.Banner;
                             break;
-                        case AdControlView.Sizes.Large:
+                        case AdControlView.Sizes.LargeBanner:
                             madView.AdSize = AdSize.LargeBanner;
                             break;
-                        case AdControlView.Sizes.Medium:
+                        case AdControlView.Sizes.MediumRectangle:
                             madView.AdSize = AdSize.MediumRectangle;
                             break;
-                        case AdControlView.Sizes.Full:
+                        case AdControlView.Sizes.FullBanner:
                             madView.AdSize = AdSize.FullBanner;
                             break;
                         case AdControlView.Sizes.Leaderboard:
                             madView.AdSize = AdSize.Leaderboard;
                             break;
-                        case AdControlView.Sizes.Smart:
+                        case AdControlView.Sizes.SmartBannerPortrait:
                             madView.AdSize = AdSize.SmartBanner;
                             break;
                         // Any size not listed falls back to the standard banner.
