@@ -36,7 +36,9 @@ namespace StandIn
         {
             DataDir = System.IO.Path.GetFullPath(sDataDir);
             System.IO.Directory.CreateDirectory(DataDir);
+            // HOME and the documents folder, so that Personal and MyDocuments are the data folder as on a phone.
             Environment.SetEnvironmentVariable("HOME", DataDir);
+            Environment.SetEnvironmentVariable("XDG_DOCUMENTS_DIR", DataDir);
             PowerSaver = bPowerSaver;
             Now = 0;
             mqPosted.Clear();

@@ -121,7 +121,7 @@ namespace DeviceStandIn
                     return string.Empty;
                 case "swipe":
                     var direction = sRest.ToLowerInvariant() == "left" ? SwipeDirection.Left : SwipeDirection.Right;
-                    foreach (var sgr in view.GestureRecognizers.OfType<SwipeGestureRecognizer>().ToList())
+                    foreach (var sgr in view.GestureRecognizers.OfType<SwipeGestureRecognizer>().Where(s => s.Direction.HasFlag(direction)).ToList())
                         sgr.SendSwiped(view, direction);
                     return string.Empty;
                 case "pan":

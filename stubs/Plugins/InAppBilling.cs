@@ -1,6 +1,6 @@
 // Stand-in for Plugin.InAppBilling (Google Play / App Store billing), which cannot run off a phone.
 // The store answers unpaid: connecting succeeds, nothing is owned and a purchase returns nothing.
-// Only a test's own call to AddProduct makes a product owned or purchasable.
+// Only a test's own call to AddProduct makes a product owned or purchasable (a test may start from a new store).
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -61,6 +61,6 @@ namespace Plugin.InAppBilling
     {
         public static bool IsSupported => true;
 
-        public static IInAppBilling Current { get; } = new InAppBillingImplementation();
+        public static IInAppBilling Current { get; set; } = new InAppBillingImplementation();
     }
 }

@@ -1,0 +1,49 @@
+using System;
+using System.IO;
+using DeviceStandIn;
+using Plugin.InAppBilling;
+using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace TheGrandGrimoire.Droid.Tests
+{
+    /// <summary>Starts the app from MainActivity on the device stand-in, as README's start command does.</summary>
+    public abstract class AppTest : IDisposable
+    {
+        protected readonly string DataDir = Path.Combine(Path.GetTempPath(), "tgg-test-" + Guid.NewGuid().ToString("N"));
+        protected Phone Phone;
+
+        protected AppTest() => CrossInAppBilling.Current = new InAppBillingImplementation();
+
+        protected string Start(bool bPowerSaver = false)
+        {
+            Phone = new Phone(DataDir, bPowerSaver);
+            return Phone.Start();
+        }
+
+        /// <summary>Starts the app and goes on to the select page.</summary>
+        protected string StartToSelectPage()
+        {
+            Start();
+            Do("wait 1500");
+            return Do("pan SlideToOpen.gif 25 0");
+        }
+
+        protected string Do(params string[] commands)
+        {
+            string sScreen = null;
+            foreach (string sCommand in commands)
+                sScreen = Phone.Do(sCommand);
+            return sScreen;
+        }
+
+        public void Dispose()
+        {
+            if (Directory.Exists(DataDir))
+                Directory.Delete(DataDir, true);
+        }
+
+        protected static object Setting(string sKey) => new global::RegistryEditor.Droid.RegistryService().ReadValue(sKey);
+    }
+}
