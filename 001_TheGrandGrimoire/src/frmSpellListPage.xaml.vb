@@ -317,8 +317,8 @@ Partial Public Class frmSpellListPage
                     sWhere &= " AND "
                 End If
                 sTemp = pkrSpellLevel.SelectedItem.ToString
-                ' Cantrips are stored as level 0.
-                If sTemp = "Cantrip" Then sTemp = "0"
+                ' Cantrips, and Special in Rifts, are stored as level 0.
+                If sTemp = "Cantrip" Or sTemp = "Special" Then sTemp = "0"
                 sWhere &= "Level = " & sTemp
             End If
             'ISPP/PPE

@@ -30,6 +30,19 @@ namespace TheGrandGrimoire.Droid.Tests
             return Do("pan SlideToOpen.gif 25 0");
         }
 
+        /// <summary>Opens a book from the select page: 0 D&amp;D 3.5, 1 D&amp;D 5, 2 Pathfinder, 3 Rifts, 4 WoW.</summary>
+        protected string OpenBook(int iBook)
+        {
+            StartToSelectPage();
+            for (int i = 0; i < iBook; i++)
+                Do("tap imgRightArrow", "wait 1000");
+            Do("tap imgLeftSlide");
+            return Do("wait 1000");
+        }
+
+        /// <summary>Searches by name; a single match opens its detail.</summary>
+        protected string SearchName(string sName) => Do("type txtNameValue " + sName, "tap imgSearch", "wait 200");
+
         protected string Do(params string[] commands)
         {
             string sScreen = null;

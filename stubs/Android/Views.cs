@@ -157,15 +157,18 @@ namespace Android.Widget
 
         public void SetTypeface(Typeface tfFace, TypefaceStyle style) => Typeface = Typeface.Create(tfFace?.Name, style);
 
-        /// <summary>Each character takes 0.6 of the text size and each line 1.2 of it; the text wraps at an AtMost or Exactly width.</summary>
+        /// <summary>A glyph's width as a share of the text size: wide capitals, narrow small letters and punctuation.</summary>
+        private static double GlyphWidth(char c) =>
+            c == 'W' || c == 'M' ? 0.9 : char.IsUpper(c) || char.IsDigit(c) ? 0.65 : char.IsLower(c) ? 0.5 : 0.3;
+
+        /// <summary>Each line is as wide as its glyphs and 1.2 of the text size high; the text wraps at an AtMost or Exactly width.</summary>
         protected override void OnMeasure(int iWidthSpec, int iHeightSpec)
         {
-            var lines = Text.Split('\n');
-            double dblWidest = lines.Max(l => l.Length) * TextSize * 0.6;
+            var widths = Text.Split('\n').Select(l => l.Sum(GlyphWidth) * TextSize).ToList();
             int iLimit = MeasureSpec.GetSize(iWidthSpec);
             bool bBounded = MeasureSpec.GetMode(iWidthSpec) != MeasureSpecMode.Unspecified;
-            double dblWidth = bBounded ? Math.Min(dblWidest, iLimit) : dblWidest;
-            int iLines = lines.Sum(l => dblWidth > 0 ? Math.Max(1, (int)Math.Ceiling(l.Length * TextSize * 0.6 / dblWidth)) : 1);
+            double dblWidth = bBounded ? Math.Min(widths.Max(), iLimit) : widths.Max();
+            int iLines = widths.Sum(w => dblWidth > 0 ? Math.Max(1, (int)Math.Ceiling(w / dblWidth)) : 1);
             MeasuredWidth = (int)Math.Ceiling(MeasureSpec.GetMode(iWidthSpec) == MeasureSpecMode.Exactly ? iLimit : dblWidth);
             MeasuredHeight = (int)Math.Ceiling(iLines * TextSize * 1.2);
         }
