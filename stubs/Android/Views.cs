@@ -140,7 +140,8 @@ namespace Android.Widget
 
         public string Text { get; set; } = string.Empty;
         public Typeface Typeface { get; set; } = Typeface.Default;
-        public float TextSize { get; set; } = 14;
+        /// <summary>In pixels; Android's default is 14 sp.</summary>
+        public float TextSize { get; set; } = 14 * 2.625f;
         public Color TextColor { get; private set; }
 
         public enum BufferType { Normal, Spannable, Editable }
