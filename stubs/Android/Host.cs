@@ -27,6 +27,8 @@ namespace StandIn
         public static List<IDialog> Dialogs { get; } = new List<IDialog>();
         public static List<string> Notices { get; } = new List<string>();
         public static string Music { get; set; } = string.Empty;
+        /// <summary>Packages the user exempted from battery optimisation in the device's settings.</summary>
+        public static HashSet<string> BatteryOptimizationExempt { get; } = new HashSet<string>();
         public static Android.App.Activity Chooser { get; set; }
         public static int ChooserRequest { get; set; }
         public static string ChooserTitle { get; set; }
@@ -46,6 +48,7 @@ namespace StandIn
             Dialogs.Clear();
             Notices.Clear();
             Music = string.Empty;
+            BatteryOptimizationExempt.Clear();
             Chooser = null;
             Android.App.ActivityThread.Clear();
             SynchronizationContext.SetSynchronizationContext(new LoopContext());

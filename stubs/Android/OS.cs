@@ -29,8 +29,7 @@ namespace Android.OS
     {
         public bool IsPowerSaveMode => Host.PowerSaver;
 
-        /// <summary>No app is exempt from battery optimisation on this device.</summary>
-        public bool IsIgnoringBatteryOptimizations(string sPackageName) => false;
+        public bool IsIgnoringBatteryOptimizations(string sPackageName) => Host.BatteryOptimizationExempt.Contains(sPackageName);
     }
 
     public class StatFs : Java.Lang.Object
