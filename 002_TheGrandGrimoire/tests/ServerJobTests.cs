@@ -24,14 +24,13 @@ namespace TheGrandGrimoire.Droid.Tests
         public void ErrorIsShownAndItsReportReachesTheFtpServer()
         {
             OpenCodePanel();
-            var before = Directory.GetFiles(Path.Combine(Received, "ftp"), "*", SearchOption.AllDirectories);
             string sScreen = Do("tap Validate");
             Assert.Contains("DIALOG Error: Err#: ", sScreen);
             Assert.Contains("The app has suffered a critical error & has been reported", sScreen);
 
-            string sReport = Directory.GetFiles(Path.Combine(Received, "ftp", "tggerror")).Except(before).Single();
-            string sText = File.ReadAllText(sReport);
-            Assert.Equal(File.ReadAllText(Path.Combine(DataDir, Path.GetFileName(sReport))), sText);
+            string sReport = Directory.GetFiles(DataDir, "Error_*.txt").Single();
+            string sText = File.ReadAllText(Path.Combine(Received, "ftp", "tggerror", Path.GetFileName(sReport)));
+            Assert.Equal(File.ReadAllText(sReport), sText);
             Assert.Contains("Object reference not set to an instance of an object.", sText);
             Assert.Contains("OS: Android", sText);
             Assert.Contains("App Version: 1.0.0", sText);

@@ -38,9 +38,8 @@ namespace Android.App
         public Resources Resources { get; } = new Resources();
         public Window Window { get; } = new Window();
         public View CurrentFocus => null;
-        public int ThemeResource { get; private set; }
 
-        public void SetTheme(int iResId) => ThemeResource = iResId;
+        public void SetTheme(int iResId) { }
 
         protected virtual void OnCreate(Bundle savedInstanceState) { }
 

@@ -121,8 +121,6 @@ namespace Android.Net
         public string Path => muriValue.LocalPath;
 
         public static Uri Parse(string sUri) => new Uri(new System.Uri(sUri));
-
-        public override string ToString() => muriValue.ToString();
     }
 }
 

@@ -1,5 +1,5 @@
 // Stand-in for Google Mobile Ads (Android.Gms.Ads), Plugin.CurrentActivity and Xamarin.Essentials' Platform:
-// an ad view shows its size and unit id on the device screen; the rest only keeps what it is given.
+// an ad view shows its size and unit id on the device screen; the rest has nothing to do here.
 using Android.App;
 using Android.Content;
 using Android.Content.PM;
@@ -9,9 +9,7 @@ namespace Android.Gms.Ads
 {
     public static class MobileAds
     {
-        public static bool Initialized { get; private set; }
-
-        public static void Initialize(Context context) => Initialized = true;
+        public static void Initialize(Context context) { }
     }
 
     public sealed class AdSize : Java.Lang.Object
@@ -44,9 +42,8 @@ namespace Android.Gms.Ads
 
         public AdSize AdSize { get; set; }
         public string AdUnitId { get; set; }
-        public bool Loaded { get; private set; }
 
-        public void LoadAd(AdRequest request) => Loaded = true;
+        public void LoadAd(AdRequest request) { }
     }
 }
 
@@ -62,9 +59,7 @@ namespace Plugin.CurrentActivity
 {
     public class CurrentActivityImplementation
     {
-        public Activity Activity { get; private set; }
-
-        public void Init(Activity activity, Bundle bundle) => Activity = activity;
+        public void Init(Activity activity, Bundle bundle) { }
     }
 
     public static class CrossCurrentActivity
@@ -77,9 +72,7 @@ namespace Xamarin.Essentials
 {
     public static class Platform
     {
-        public static Activity CurrentActivity { get; private set; }
-
-        public static void Init(Activity activity, Bundle bundle) => CurrentActivity = activity;
+        public static void Init(Activity activity, Bundle bundle) { }
 
         public static void OnRequestPermissionsResult(int requestCode, string[] permissions, Permission[] grantResults) { }
     }

@@ -40,7 +40,6 @@ namespace Android.Views
         public View(Context context) => Context = context;
 
         public Context Context { get; }
-        public ViewGroup Parent { get; internal set; }
         public ViewGroup.LayoutParams LayoutParameters { get; set; } = new ViewGroup.LayoutParams();
         public Drawable Background { get; set; }
         public Color BackgroundColor { get; private set; }
@@ -99,15 +98,10 @@ namespace Android.Views
         public void AddView(View child, LayoutParams lpChild)
         {
             child.LayoutParameters = lpChild;
-            child.Parent = this;
             mlstChildren.Add(child);
         }
 
-        public void RemoveView(View child)
-        {
-            mlstChildren.Remove(child);
-            child.Parent = null;
-        }
+        public void RemoveView(View child) => mlstChildren.Remove(child);
 
         public class LayoutParams : Java.Lang.Object { }
 
@@ -142,7 +136,6 @@ namespace Android.Widget
         public Typeface Typeface { get; set; } = Typeface.Default;
         /// <summary>In pixels; Android's default is 14 sp.</summary>
         public float TextSize { get; set; } = 14 * 2.625f;
-        public Color TextColor { get; private set; }
 
         public enum BufferType { Normal, Spannable, Editable }
 
@@ -152,7 +145,7 @@ namespace Android.Widget
 
         public void SetTextSize(ComplexUnitType unit, float fSize) => TextSize = unit == ComplexUnitType.Px ? fSize : fSize * 2.625f;
 
-        public void SetTextColor(Color clrText) => TextColor = clrText;
+        public void SetTextColor(Color clrText) { }
 
         public void SetHighlightColor(Color clrHighlight) { }
 
@@ -194,18 +187,13 @@ namespace Android.Widget
                 if (mbChecked == value)
                     return;
                 mbChecked = value;
-                CheckedChange?.Invoke(this, new CheckedChangeEventArgs(value));
+                CheckedChange?.Invoke(this, new CheckedChangeEventArgs());
             }
         }
 
         public event EventHandler<CheckedChangeEventArgs> CheckedChange;
 
-        public class CheckedChangeEventArgs : EventArgs
-        {
-            public CheckedChangeEventArgs(bool bIsChecked) => IsChecked = bIsChecked;
-
-            public bool IsChecked { get; }
-        }
+        public class CheckedChangeEventArgs : EventArgs { }
     }
 
     public class CheckBox : CompoundButton
@@ -225,22 +213,14 @@ namespace Android.Widget
         public int ColumnCount { get; set; }
         public int RowCount { get; set; }
 
-        public static Spec InvokeSpec(int iStart, int iSize) => new Spec(iStart, iSize);
+        /// <summary>Cells are taken in the order views are added, so a spec only has to exist.</summary>
+        public static Spec InvokeSpec(int iStart, int iSize) => new Spec();
 
-        public class Spec : Java.Lang.Object
-        {
-            internal Spec(int iStart, int iSize) { Start = iStart; Size = iSize; }
-
-            internal int Start { get; }
-            internal int Size { get; }
-        }
+        public class Spec : Java.Lang.Object { }
 
         public new class LayoutParams : MarginLayoutParams
         {
-            public LayoutParams(Spec rowSpec, Spec columnSpec) : base(null) { RowSpec = rowSpec; ColumnSpec = columnSpec; }
-
-            public Spec RowSpec { get; }
-            public Spec ColumnSpec { get; }
+            public LayoutParams(Spec rowSpec, Spec columnSpec) : base(null) { }
         }
     }
 }
@@ -277,14 +257,13 @@ namespace Android.Graphics
 
     public class Typeface : Java.Lang.Object
     {
-        private Typeface(string sName, TypefaceStyle style) { Name = sName; Style = style; }
+        private Typeface(string sName) => Name = sName;
 
         internal string Name { get; }
-        internal TypefaceStyle Style { get; }
 
-        public static Typeface Default { get; } = new Typeface("sans-serif", TypefaceStyle.Normal);
+        public static Typeface Default { get; } = new Typeface("sans-serif");
 
-        public static Typeface Create(string sFamilyName, TypefaceStyle style) => new Typeface(sFamilyName ?? Default.Name, style);
+        public static Typeface Create(string sFamilyName, TypefaceStyle style) => new Typeface(sFamilyName ?? Default.Name);
     }
 }
 

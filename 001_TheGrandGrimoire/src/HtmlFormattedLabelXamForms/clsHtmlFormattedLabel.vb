@@ -1,6 +1,6 @@
 Namespace HtmlFormattedLabelXamForms
 ''' <summary>
-''' Adds no members of its own, so it behaves as a plain Label.
+''' Adds no members of its own; on Android its renderer shows the Text as HTML.
 ''' </summary>
 Public Class clsHtmlFormattedLabel
   Inherits Xamarin.Forms.Label

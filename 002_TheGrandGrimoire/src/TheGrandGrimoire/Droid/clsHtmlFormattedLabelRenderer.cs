@@ -9,7 +9,7 @@ using Android.Content;
 namespace TheGrandGrimoire.Droid
 {
     /// <summary>
-    /// Label renderer for HtmlLabel that converts HTML source into styled Android text.
+    /// Label renderer for clsHtmlFormattedLabel that converts HTML source into styled Android text.
     /// </summary>
     public class clsHtmlFormattedLabelRenderer : LabelRenderer
     {
