@@ -1,6 +1,5 @@
 using System.IO;
 using System.Linq;
-using Plugin.InAppBilling;
 using TheGrandGrimoire.AdControlInterstitial;
 using Xamarin.Forms;
 using Xamarin.Forms.Platform.Android;
@@ -22,13 +21,6 @@ namespace TheGrandGrimoire.Droid.Tests
         private static readonly AdSpy Spy = new AdSpy();
 
         static AdsAndLookTests() => DependencyService.RegisterSingleton<IAdInterstitial>(Spy);
-
-        private void Subscribe()
-        {
-            StartToSelectPage();
-            ((InAppBillingImplementation)CrossInAppBilling.Current).AddProduct("tgg_999_yearly", ItemType.Subscription, false);
-            Do("tap UpgradeButtonSmall.png", "tap imgSubscribe", "yes", "ok");
-        }
 
         private T Element<T>(string sClassId) where T : Element =>
             Phone.Page.Descendants().OfType<T>().Single(e => e.ClassId == sClassId);

@@ -30,6 +30,15 @@ namespace TheGrandGrimoire.Droid.Tests
             return Do("pan SlideToOpen.gif 25 0");
         }
 
+        /// <summary>Buys the yearly subscription through the purchase page, as an owner does, and returns to the select page.</summary>
+        protected void Subscribe()
+        {
+            StartToSelectPage();
+            ((InAppBillingImplementation)CrossInAppBilling.Current).AddProduct("tgg_999_yearly", ItemType.Subscription, false);
+            Assert.Contains("Thank you for your purchase.", Do("tap UpgradeButtonSmall.png", "tap imgSubscribe", "yes"));
+            Assert.Contains("Preferences.png", Do("ok"));
+        }
+
         /// <summary>Opens a book from the select page: 0 D&amp;D 3.5, 1 D&amp;D 5, 2 Pathfinder, 3 Rifts, 4 WoW.</summary>
         protected string OpenBook(int iBook)
         {

@@ -1,4 +1,3 @@
-using Plugin.InAppBilling;
 using Xunit;
 
 namespace TheGrandGrimoire.Droid.Tests
@@ -52,9 +51,8 @@ namespace TheGrandGrimoire.Droid.Tests
         [Fact]
         public void OwnerHasManyListsAndIsAskedWhichOneToAddTo()
         {
-            StartToSelectPage();
-            ((InAppBillingImplementation)CrossInAppBilling.Current).AddProduct("tgg_999_yearly", ItemType.Subscription, false);
-            Do("tap UpgradeButtonSmall.png", "tap imgSubscribe", "yes", "ok", "tap imgLeftSlide", "wait 1000", "tap imgTopBoxNext");
+            Subscribe();
+            Do("tap imgLeftSlide", "wait 1000", "tap imgTopBoxNext");
             NewList("Bard");
             Assert.Contains("picker (pkrFavoritesList) Select Favorite", NewList("Wizard"));
             Do("tap imgTopBoxPrev");

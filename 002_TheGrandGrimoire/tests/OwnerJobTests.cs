@@ -1,5 +1,4 @@
 using System.IO;
-using Plugin.InAppBilling;
 using Xunit;
 
 namespace TheGrandGrimoire.Droid.Tests
@@ -20,15 +19,6 @@ namespace TheGrandGrimoire.Droid.Tests
             Assert.Contains("UpgradeButtonSmall.png", Do("tap imgBackButton"));
             Do("tap UpgradeButtonSmall.png");
             Assert.Contains("== frmSelectScreen ==", Do("back"));
-        }
-
-        /// <summary>Buys the yearly subscription through the purchase page, as an owner does.</summary>
-        private void Subscribe()
-        {
-            StartToSelectPage();
-            ((InAppBillingImplementation)CrossInAppBilling.Current).AddProduct("tgg_999_yearly", ItemType.Subscription, false);
-            Assert.Contains("Thank you for your purchase.", Do("tap UpgradeButtonSmall.png", "tap imgSubscribe", "yes"));
-            Assert.Contains("Preferences.png", Do("ok"));
         }
 
         [Fact]
