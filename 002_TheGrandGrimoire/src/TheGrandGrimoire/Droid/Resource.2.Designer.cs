@@ -6,7 +6,7 @@ namespace TheGrandGrimoire.Droid {
 
         public partial class Style {
 
-            public const int MyTheme = 2131820550;
+            public const int MyTheme = 2130903040;
 
             static Style() {
                 Android.Runtime.ResourceIdManager.UpdateIdValues();

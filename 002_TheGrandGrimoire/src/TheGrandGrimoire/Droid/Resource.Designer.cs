@@ -9,9 +9,9 @@ namespace TheGrandGrimoire.Droid {
 
         public partial class Layout {
 
-            public const int Tabbar = 2131492864;
+            public const int Tabbar = 2130837504;
 
-            public const int Toolbar = 2131492865;
+            public const int Toolbar = 2130837505;
 
             private Layout() {
             }
