@@ -19,11 +19,10 @@ namespace StandIn
     {
         private static readonly ConcurrentQueue<Action> mqPosted = new ConcurrentQueue<Action>();
         private static readonly List<(long Due, long Order, Action Run)> mlstTimers = new List<(long, long, Action)>();
-        private static long mlOrder;
+        private static long mlOrder, mlNow;
 
         public static string DataDir { get; private set; }
         public static bool PowerSaver { get; private set; }
-        public static long Now { get; private set; }
         public static List<IDialog> Dialogs { get; } = new List<IDialog>();
         public static List<string> Notices { get; } = new List<string>();
         public static string Music { get; set; } = string.Empty;
@@ -42,7 +41,7 @@ namespace StandIn
             Environment.SetEnvironmentVariable("HOME", DataDir);
             Environment.SetEnvironmentVariable("XDG_DOCUMENTS_DIR", DataDir);
             PowerSaver = bPowerSaver;
-            Now = 0;
+            mlNow = 0;
             mqPosted.Clear();
             mlstTimers.Clear();
             Dialogs.Clear();
@@ -79,7 +78,7 @@ namespace StandIn
         public static void Post(Action run) => mqPosted.Enqueue(run);
 
         public static void Schedule(TimeSpan tsDelay, Action run) =>
-            mlstTimers.Add((Now + (long)tsDelay.TotalMilliseconds, mlOrder++, run));
+            mlstTimers.Add((mlNow + (long)tsDelay.TotalMilliseconds, mlOrder++, run));
 
         /// <summary>Runs what the UI loop has been handed until nothing is left.</summary>
         public static void Pump()
@@ -91,7 +90,7 @@ namespace StandIn
         /// <summary>Moves the clock on, firing each timer as its time comes.</summary>
         public static void Advance(long lMilliseconds)
         {
-            long lEnd = Now + lMilliseconds;
+            long lEnd = mlNow + lMilliseconds;
             Pump();
             while (true)
             {
@@ -99,11 +98,11 @@ namespace StandIn
                 if (due.Run == null)
                     break;
                 mlstTimers.Remove(due);
-                Now = Math.Max(Now, due.Due);
+                mlNow = Math.Max(mlNow, due.Due);
                 due.Run();
                 Pump();
             }
-            Now = lEnd;
+            mlNow = lEnd;
         }
 
         public static void Show(IDialog dlgNew) => Dialogs.Add(dlgNew);
