@@ -228,7 +228,7 @@ Public Module modTheGrandGrimoire
             If Device.RuntimePlatform = "Android" Then
                 dblLabelWidth = DependencyService.Get(Of clsIFontMetrics).MeasureTextSize(sSample, dblControlWidth, iFontSize, "Arial").Width
 
-                Do While dblLabelWidth >= dblControlWidth
+                Do While dblLabelWidth >= Int(dblControlWidth)
                     iFontSize = iFontSize - 1
                     dblLabelWidth = DependencyService.Get(Of clsIFontMetrics).MeasureTextSize(sSample, dblControlWidth, iFontSize, "Arial").Width
                 Loop

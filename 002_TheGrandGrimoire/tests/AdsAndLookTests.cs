@@ -58,17 +58,20 @@ namespace TheGrandGrimoire.Droid.Tests
         public void PickersAndBoxesFitTheirText()
         {
             OpenBook(0);
-            var pkrClass = Element<clsBorderlessPicker>("pkrClass");
-            Assert.Equal(pkrClass.CurrentFontSize, ((clsBorderlessPickerRenderer)Platform.GetRenderer(pkrClass)).Control.TextSize);
-
-            Do("tap imgMainMenu", "yes");
-            for (int i = 0; i < 3; i++)
-                Do("tap imgRightArrow", "wait 1000");
-            Do("tap imgLeftSlide", "wait 1000");
-            var txtFrom = Element<Entry>("txtISPPEFrom");
             var metrics = new global::FontMetricsEx.Droid.FontMetricServices();
-            Assert.True(metrics.MeasureTextSize("WWWW", txtFrom.WidthRequest, txtFrom.FontSize, "Arial").Width < txtFrom.WidthRequest);
-            Assert.Equal((int)txtFrom.WidthRequest, metrics.MeasureTextSize("WWWW", txtFrom.WidthRequest, txtFrom.FontSize + 1, "Arial").Width);
+            void AssertFits(int iLength, double dblWidth, double dblSize)
+            {
+                string sSample = new string('W', iLength);
+                Assert.True(metrics.MeasureTextSize(sSample, dblWidth, dblSize, "Arial").Width < (int)dblWidth);
+                Assert.Equal((int)dblWidth, metrics.MeasureTextSize(sSample, dblWidth, dblSize + 1, "Arial").Width);
+            }
+            var txtName = Element<Entry>("txtNameValue");
+            Assert.True(txtName.FontSize < 16);
+            AssertFits(15, txtName.WidthRequest, txtName.FontSize);
+            var pkrClass = Element<clsBorderlessPicker>("pkrClass");
+            Assert.True(pkrClass.CurrentFontSize < 14);
+            Assert.Equal(pkrClass.CurrentFontSize, ((clsBorderlessPickerRenderer)Platform.GetRenderer(pkrClass)).Control.TextSize);
+            AssertFits(pkrClass.MaxWidthItem, pkrClass.WidthRequest, pkrClass.CurrentFontSize);
         }
 
         [Fact]

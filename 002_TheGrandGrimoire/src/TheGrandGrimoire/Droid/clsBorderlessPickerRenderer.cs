@@ -104,10 +104,10 @@ namespace TheGrandGrimoire.Droid
                 dblMaxWidth = pickel.WidthRequest;
 
                 dblSize = MeasureTextSize(sText, pickel.WidthRequest, dblCurrentSize, "Arial").Width;
-                // The size drops one unit per pass until the measured width is within
-                // WidthRequest. MeasureTextSize is given WidthRequest as an AtMost limit, so
-                // measured width normally cannot exceed it.
-                while (dblSize > dblMaxWidth)
+                // The size drops one unit per pass until the text fits. MeasureTextSize is given
+                // WidthRequest as an AtMost limit, so text that does not fit measures the whole
+                // width.
+                while (dblSize >= (int)dblMaxWidth)
                 {
                     dblCurrentSize--;
                     dblSize = MeasureTextSize(sText, pickel.WidthRequest, dblCurrentSize, "Arial").Width;
@@ -156,8 +156,8 @@ namespace TheGrandGrimoire.Droid
                 // The size is applied in raw pixels, so the value compared above is a pixel
                 // measure, not scaled sp.
                 textView.SetTextSize(Android.Util.ComplexUnitType.Px, (float)dblFontSize);
-                // AtMost caps the measured width at dblWidth, while Unspecified lets the height
-                // grow freely.
+                // AtMost caps the measured width at the whole of dblWidth, while Unspecified lets
+                // the height grow freely.
                 widthSpec = Android.Views.View.MeasureSpec.MakeMeasureSpec((int)dblWidth, MeasureSpecMode.AtMost);
                 heightSpec = Android.Views.View.MeasureSpec.MakeMeasureSpec(0, MeasureSpecMode.Unspecified);
                 textView.Measure(widthSpec, heightSpec);
