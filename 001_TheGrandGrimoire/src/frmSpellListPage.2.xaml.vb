@@ -269,9 +269,7 @@ Partial Public Class frmSpellListPage
                 SetSpellListVisible(True)
             Else
                 If scvSearchSpellInfo.IsVisible Then
-                    SetSpellListVisible(True)
-                    scvSearchSpellInfo.IsVisible = False
-                    SetSortVisible(True)
+                    imgSpellBackButton_Tapped(Nothing, Nothing)
                 Else
                     ReturnToSelectScreen()
                 End If
@@ -526,6 +524,7 @@ Partial Public Class frmSpellListPage
             imgFavSpellDelete.IsVisible = False
             scvFavSpellInfo.IsVisible = False
             miFavoritesSpellDeleteCheckedCount = 0
+            mlstsFavSpellChecked.Clear()
 
             ' make sure there is a favorite list selected
             If pkrFavoritesList.SelectedIndex < 1 Then Exit Sub
@@ -547,6 +546,7 @@ Partial Public Class frmSpellListPage
                 Loop
 
                 .Close()
+                lvwFavSpellList.ClearItems()
                 ' A list with no spells stops here, before the spell database is queried.
                 If sSpellNames.Length = 0 Then Exit Sub
 
@@ -560,7 +560,6 @@ Partial Public Class frmSpellListPage
                     pkrFavSpellLevels.SelectedIndex = 0
                 End If
 
-                lvwFavSpellList.ClearItems()
                 lvwFavSpellList.CheckBoxVisible = True
 
                 ' Now load up the Spell List Listbox

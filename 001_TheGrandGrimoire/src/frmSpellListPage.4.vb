@@ -172,7 +172,7 @@ Partial Public Class frmSpellListPage
 
         Try
 
-            AddSpellstoFavsList(pkrSelectFavChar.SelectedIndex)
+            If pkrSelectFavChar.SelectedIndex > -1 Then AddSpellstoFavsList(pkrSelectFavChar.SelectedIndex)
 
         Catch ex As Exception
             CriticalError(ex)

@@ -206,6 +206,7 @@ Partial Public Class frmSpellListPage
             If pkrSelectFavChar.Items.Count = 1 Then
                 AddSpellstoFavsList(0)
             Else
+                pkrSelectFavChar.SelectedIndex = -1
                 pkrSelectFavChar.Focus()
             End If
         Catch ex As Exception

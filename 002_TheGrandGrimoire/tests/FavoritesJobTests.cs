@@ -29,6 +29,8 @@ namespace TheGrandGrimoire.Droid.Tests
             string sScreen = Do("tap imgTopBoxNext");
             Assert.Contains("12.1 [ ] LEVEL: CANTRIP\n      12.2 [ ] Spark Flicker\n      12.3 [ ] LEVEL: 3\n      12.4 [ ] Glass Mirage\n      12.5 [ ] LEVEL: 5\n      12.6 [ ] Bone Chorus\n", sScreen);
             Assert.Contains("picker (pkrFavSpellLevels) Spell Levels: All", sScreen);
+            // A tick dropped by a reload is not removed with the later ones.
+            Do("check Bone Chorus");
             sScreen = Do("pick pkrFavSpellLevels 2");
             Assert.Contains("12.1 [ ] Glass Mirage\n", sScreen);
             Assert.DoesNotContain("Bone Chorus", sScreen);
@@ -41,6 +43,9 @@ namespace TheGrandGrimoire.Droid.Tests
             Do("check Glass Mirage");
             Assert.Contains("remove selected spells", Do("tap imgFavSpellDelete"));
             Assert.DoesNotContain("Glass Mirage", Do("yes"));
+            Assert.Contains("12.4 [ ] Bone Chorus", Do("pick pkrFavSpellLevels 0"));
+            Do("check Spark Flicker", "check Bone Chorus", "tap imgFavSpellDelete");
+            Assert.DoesNotContain("12.1", Do("yes"));
             Assert.Contains("Are you sure", Do("tap imgFavoritesDelete"));
             Assert.Contains("Favorite -'Sage' has been removed.", Do("yes"));
             sScreen = Do("ok");
@@ -59,7 +64,12 @@ namespace TheGrandGrimoire.Droid.Tests
             SearchName("Cinder");
             Assert.Contains("PICKER 0 Bard | 1 Wizard", Do("tap imgAddSpellsToFav"));
             Assert.Contains("Spell added to Wizard's list.", Do("pick pkrSelectFavChar 1"));
-            Assert.Contains(".2 [ ] Cinder Storm\n", Do("ok", "tap imgTopBoxNext", "pick pkrFavoritesList 2"));
+            Do("ok");
+            SearchName("Glass");
+            Do("tap imgAddSpellsToFav");
+            Assert.Contains("Spell added to Wizard's list.", Do("pick pkrSelectFavChar 1"));
+            Assert.Contains("11.2 [ ] Cinder Storm\n      11.3 [ ] Glass Mirage\n", Do("ok", "tap imgTopBoxNext", "pick pkrFavoritesList 2"));
+            Assert.DoesNotContain("Err#", NewList("Cleric"));
         }
     }
 }

@@ -141,7 +141,9 @@ namespace TheGrandGrimoire.Droid.Tests
             Do("tap imgSearch", "yes", "wait 200", "tap imgSort");
             Assert.DoesNotContain("lblSortByLevel", Do("back"));
             Do("tap Glass Mirage (Level: 3)");
-            Assert.DoesNotContain("html", Do("back"));
+            string sScreen = Do("back");
+            Assert.DoesNotContain("html", sScreen);
+            Assert.DoesNotContain("imgAddSpellsToFav", sScreen);
             Assert.Contains("Are you sure you want to return to the selection menu?", Do("back"));
             Assert.Contains("== frmSpellListPage ==", Do("no"));
             Assert.Contains("== frmSelectScreen ==", Do("tap imgMainMenu", "yes"));
