@@ -57,7 +57,8 @@ namespace TheGrandGrimoire.Droid.Tests
         {
             Start();
             var spotify = new SpotifySearch { ClientID = "client", ClientSecret = "secret" };
-            Assert.Matches("^[0-9A-F]{32}$", spotify.GetAccessToken2());
+            // GetAccessToken2 sends no grant, so the service refuses it.
+            Assert.Equal(string.Empty, spotify.GetAccessToken2());
 
             Assert.True(spotify.Search("Dragon Song"));
             Assert.Equal("Dragon Song", spotify.AllTracks.tracks.items.Single().name);

@@ -229,7 +229,8 @@ namespace Android.Webkit
 {
     public class WebView : Android.Views.ViewGroup
     {
-        public WebView(Context context) : base(context) { }
+        // A web view starts opaque white, as Android's does.
+        public WebView(Context context) : base(context) => SetBackgroundColor(new Android.Graphics.Color(255, 255, 255, 255));
     }
 }
 

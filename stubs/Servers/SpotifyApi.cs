@@ -18,7 +18,7 @@ namespace StandIn.Servers
 
         public void Map(WebApplication app)
         {
-            app.MapPost("/api/token", (HttpRequest request) =>
+            app.MapPost("/api/token", async (HttpRequest request) =>
             {
                 // Client credentials: a Basic header holding an id and a secret, neither empty.
                 string sHeader = request.Headers.Authorization.ToString();
@@ -26,6 +26,9 @@ namespace StandIn.Servers
                     ? Encoding.UTF8.GetString(Convert.FromBase64String(sHeader.Substring(6))).Split(':', 2) : Array.Empty<string>();
                 if (credentials.Length != 2 || credentials[0].Length == 0 || credentials[1].Length == 0)
                     return Results.Json(new { error = "invalid_client" }, statusCode: 400);
+                // The grant comes in a form body, as the service requires.
+                if (!request.HasFormContentType || (await request.ReadFormAsync())["grant_type"] != "client_credentials")
+                    return Results.Json(new { error = "unsupported_grant_type", error_description = "grant_type parameter is missing" }, statusCode: 400);
                 string sToken = Convert.ToHexString(RandomNumberGenerator.GetBytes(16));
                 mdicTokens[sToken] = true;
                 return Results.Json(new { access_token = sToken, token_type = "Bearer", expires_in = 3600 });
