@@ -176,7 +176,8 @@ Public Module modTheGrandGrimoire
         Try
             DependencyService.Get(Of clsISmtp).SendMail(sTo, sFrom, sSubject, sMessage)
         Catch ex As Exception
-
+            ' The mail service has reported the failure; the caller must not take it as sent.
+            Throw
         End Try
     End Sub
 

@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Net;
 using Xamarin.Forms;
 using Xunit;
 
@@ -38,9 +39,31 @@ namespace TheGrandGrimoire.Droid.Tests
         }
 
         [Fact]
+        public void ErrorIsKeptOnTheDeviceWhenItsReportCannotBeSent()
+        {
+            OpenCodePanel();
+            ServicePointManager.ServerCertificateValidationCallback = (s, c, ch, e) => false;
+            try
+            {
+                string sScreen = Do("tap Validate");
+                Assert.StartsWith("== frmSelectScreen ==", sScreen);
+                Assert.Contains("DIALOG Error: Err#: ", sScreen);
+            }
+            finally
+            {
+                ServicePointManager.ServerCertificateValidationCallback = null;
+            }
+            Assert.Contains("Object reference not set to an instance of an object.", File.ReadAllText(Directory.GetFiles(DataDir, "Error_*.txt").Single()));
+        }
+
+        [Fact]
         public void RequestCodeMailsTheDeviceId()
         {
             OpenCodePanel();
+            string sScreen = Do("type 12 reader@example..com", "tap Request Code");
+            Assert.Contains("Routine: SendMail", sScreen);
+            Assert.DoesNotContain("A request has been sent", sScreen);
+            Do("ok", "ok");
             int iBefore = Directory.GetFiles(Path.Combine(Received, "smtp")).Length;
             Assert.Contains("A request has been sent", Do("type 12 Reader@Example.com", "tap Request Code"));
             string sMail = File.ReadAllText(Directory.GetFiles(Path.Combine(Received, "smtp")).OrderBy(f => File.GetLastWriteTimeUtc(f)).Last());

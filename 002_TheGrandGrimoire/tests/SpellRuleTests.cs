@@ -22,9 +22,16 @@ namespace TheGrandGrimoire.Droid.Tests
             Assert.Equal("user copy", File.ReadAllText(sBook));
 
             File.WriteAllText(sVersions, File.ReadAllText(sVersions).Replace("SpellListWoW.db=1.0.0.0", "SpellListWoW.db=0.9.0.0"));
+            // A copy that fails keeps the old version, so the next open copies again.
+            File.Delete(sBook);
+            Directory.CreateDirectory(sBook);
+            Assert.Null(service.GetLocalFilePath("SpellListWoW.db", true));
+            Directory.Delete(sBook);
+            File.WriteAllText(sBook, "user copy");
             service.GetLocalFilePath("SpellListWoW.db", true);
             Assert.Equal(lAssetSize, new FileInfo(sBook).Length);
             Assert.Contains("SpellListWoW.db=1.0.0.0", File.ReadAllText(sVersions));
+            Assert.Equal("=1.0.0.0", service.GetVersion("DBVersion.txt", "SpellListWoW.db"));
 
             service.GetLocalFilePath("CustomFavorites.db", false);
             File.WriteAllText(Path.Combine(sDir, "CustomFavorites.db"), "user lists");

@@ -1,6 +1,7 @@
 using System.Linq;
 using Plugin.Connectivity;
 using Plugin.InAppBilling;
+using Xamarin.Forms;
 using Xunit;
 
 namespace TheGrandGrimoire.Droid.Tests
@@ -43,6 +44,16 @@ namespace TheGrandGrimoire.Droid.Tests
             string sScreen = Do("pan SlideToOpen.gif -25 0");
             Assert.Contains("== frmSelectScreen ==", sScreen);
             Assert.Contains("MUSIC stopped BackgroundSound.mp3", sScreen);
+        }
+
+        [Fact]
+        public void PlayingAgainStopsTheEarlierMusicAndStopBeforePlayDoesNothing()
+        {
+            Assert.Null(Record.Exception(() => new global::AudioPlayEx.Droid.AudioService().StopPlay()));
+            Start();
+            Do("wait 1500");
+            DependencyService.Get<TheGrandGrimoire.AudioPlayEx.clsIAudio>().PlayAudioFile("BackgroundSound.mp3");
+            Assert.Contains("MUSIC stopped BackgroundSound.mp3", Do("pan SlideToOpen.gif -25 0"));
         }
 
         [Fact]

@@ -309,6 +309,9 @@ namespace Android.Content.Res
             FileDescriptor = fd;
             Length = lLength;
         }
+
+        /// <summary>The descriptor holds only the asset's path here, so there is nothing to free.</summary>
+        public void Close() { }
     }
 
     public class Resources : Java.Lang.Object

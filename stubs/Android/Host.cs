@@ -26,6 +26,8 @@ namespace StandIn
         public static List<IDialog> Dialogs { get; } = new List<IDialog>();
         public static List<string> Notices { get; } = new List<string>();
         public static string Music { get; set; } = string.Empty;
+        /// <summary>The media players that are playing now.</summary>
+        public static HashSet<Android.Media.MediaPlayer> Players { get; } = new HashSet<Android.Media.MediaPlayer>();
         /// <summary>Packages the user exempted from battery optimisation in the device's settings.</summary>
         public static HashSet<string> BatteryOptimizationExempt { get; } = new HashSet<string>();
         public static Android.App.Activity Chooser { get; set; }
@@ -47,6 +49,7 @@ namespace StandIn
             Dialogs.Clear();
             Notices.Clear();
             Music = string.Empty;
+            Players.Clear();
             BatteryOptimizationExempt.Clear();
             Chooser = null;
             Android.App.ActivityThread.Clear();

@@ -142,8 +142,20 @@ namespace Android.Media
             Prepared?.Invoke(this, EventArgs.Empty);
         }
 
-        public void Start() => Host.Music = "playing " + msSource;
+        public void Start()
+        {
+            Host.Players.Add(this);
+            Host.Music = "playing " + msSource;
+        }
 
-        public void Stop() => Host.Music = "stopped " + msSource;
+        /// <summary>The music stops only when no other player is still playing.</summary>
+        public void Stop()
+        {
+            Host.Players.Remove(this);
+            if (Host.Players.Count == 0)
+                Host.Music = "stopped " + msSource;
+        }
+
+        public void Release() => Host.Players.Remove(this);
     }
 }

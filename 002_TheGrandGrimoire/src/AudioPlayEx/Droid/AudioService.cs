@@ -18,8 +18,8 @@ namespace AudioPlayEx.Droid
             string sMessage;
             try
             {
-                // Each call creates a new player and replaces the field, so StopPlay acts only on
-                // the most recent one.
+                // Each call stops and releases the player before it, so only one ever plays.
+                StopPlay();
                 mmpPlayer = new MediaPlayer();
                 AssetFileDescriptor fd = Android.App.Application.Context.Assets.OpenFd(fileName);
                 // Attached before Prepare, which is synchronous and raises Prepared, so playback
@@ -29,6 +29,7 @@ namespace AudioPlayEx.Droid
                 };
                 // Offset and length select this asset's bytes within the descriptor.
                 mmpPlayer.SetDataSource(fd.FileDescriptor, fd.StartOffset, fd.Length);
+                fd.Close();
                 mmpPlayer.Prepare();
             }
             catch (System.Exception ex)
@@ -43,8 +44,10 @@ namespace AudioPlayEx.Droid
         }
         public  void StopPlay()
         {
-            // Needs PlayAudioFile to have run first; until then the field is null.
-            mmpPlayer.Stop();
+            // Nothing to stop until PlayAudioFile has run; a stopped player is released.
+            mmpPlayer?.Stop();
+            mmpPlayer?.Release();
+            mmpPlayer = null;
         }
        
     }

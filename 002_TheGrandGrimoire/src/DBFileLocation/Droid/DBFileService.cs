@@ -37,7 +37,7 @@ namespace DBFileLocation.Droid
             string sResults;
             string sRecord;
             string sRecord2;
-            string[] sFileCount;
+            string[] sFileCount = null;
             string[] sVerFile;
             SqliteConnection connDB = null;
 
@@ -89,13 +89,12 @@ namespace DBFileLocation.Droid
                                     sRecord2 = sVerFile[jCount];
                                     if (sRecord2.StartsWith(sFile))
                                     {
-                                        // A differing version replaces just that line in the
-                                        // on-disk file and triggers a fresh copy of the database
-                                        // below.
+                                        // A differing version replaces just that line, and
+                                        // triggers a fresh copy of the database below; the
+                                        // on-disk file records it once the copy is made.
                                         if (!sRecord.Substring(sFile.Length + 1).Equals(sRecord2.Substring(sFile.Length + 1)))
                                         {
                                             sFileCount[iCount] = sVerFile[jCount];
-                                            File.WriteAllLines(sVerPath, sFileCount);
                                             bUpdateDB = true; //Setup the databases again.
                                         }
                                     }
@@ -117,12 +116,13 @@ namespace DBFileLocation.Droid
                 if (!File.Exists(sFilePath) | bUpdateDB)
                 {
                     // extract file to disk location
-                    Stream streamInRCFile = mctxContext.Assets.Open(sFile);
-                    FileStream writeStreamRC = File.Create(sFilePath);
+                    using Stream streamInRCFile = mctxContext.Assets.Open(sFile);
+                    using FileStream writeStreamRC = File.Create(sFilePath);
 
                     streamInRCFile.CopyTo(writeStreamRC);
                     streamInRCFile.Close ();
                     writeStreamRC.Close ();
+                    if (bUpdateDB && sFileCount != null) File.WriteAllLines(sVerPath, sFileCount);
                 }
 
                 // The connection is only constructed here, not opened; callers open it themselves.
@@ -183,12 +183,12 @@ namespace DBFileLocation.Droid
 
             try
             {
-                StreamReader sr = new StreamReader(mctxContext.Assets.Open(sFileVer));
+                using StreamReader sr = new StreamReader(mctxContext.Assets.Open(sFileVer));
 
                 while (!sr.EndOfStream)
                 {
                     sLine = sr.ReadLine();
-                    if (sLine.ToUpper().StartsWith(sFileVer.ToUpper()))
+                    if (sLine.ToUpper().StartsWith(sHeader.ToUpper()))
                     {
                         // The result keeps the leading "=", so "Spells.db=1.2" gives "=1.2"; it
                         // stays empty when no line matches.

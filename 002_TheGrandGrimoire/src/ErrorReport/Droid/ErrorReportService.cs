@@ -19,7 +19,7 @@ namespace ErrorReport.Droid
 {
     /// <summary>
     /// Shows an error dialog, appends the report to a local text file, then uploads that file over
-    /// FTP. Nothing here catches exceptions, so a failure reaches the caller.
+    /// FTP. A failed upload leaves the report in the local file and does not reach the caller.
     /// </summary>
     public class ErrorReportService : clsIErrorReport
     {
@@ -56,34 +56,42 @@ namespace ErrorReport.Droid
                 writer.Close();
             }
 
-            WebRequest request = WebRequest.Create($"ftp://www.errorreports.example/tggerror/{sFilename}");
-            FtpWebRequest requestFTPUploader = (FtpWebRequest)WebRequest.Create($"ftp://www.errorreports.example/tggerror/{sFilename}");
-            requestFTPUploader.Credentials = new NetworkCredential("FTP_USERNAME", "FTP_PASSWORD");
-            requestFTPUploader.EnableSsl = true;
-            requestFTPUploader.Method = WebRequestMethods.Ftp.UploadFile;
-            requestFTPUploader.UseBinary = true;
-            requestFTPUploader.KeepAlive = true;
-            System.IO.FileInfo fileInfo = new System.IO.FileInfo(destFile);
-            // ContentLength must match the bytes sent, so it is taken from the file written above.
-            requestFTPUploader.ContentLength = fileInfo.Length;
-            byte[] buffer = new byte[4097];
-            int bytes = 0;
-            // Each pass sends up to 4097 bytes and counts the length down; an empty file sends
-            // nothing.
-            int total_bytes = (int)fileInfo.Length;
-            System.IO.FileStream fs = fileInfo.OpenRead();
-            System.IO.Stream rs = requestFTPUploader.GetRequestStream();
-            while (total_bytes > 0)
+            try
             {
-                bytes = fs.Read(buffer, 0, buffer.Length);
-                rs.Write(buffer, 0, bytes);
-                total_bytes = total_bytes - bytes;
+                WebRequest request = WebRequest.Create($"ftp://www.errorreports.example/tggerror/{sFilename}");
+                FtpWebRequest requestFTPUploader = (FtpWebRequest)WebRequest.Create($"ftp://www.errorreports.example/tggerror/{sFilename}");
+                // The report account is a setting of the device, not part of the app.
+                requestFTPUploader.Credentials = new NetworkCredential(System.Environment.GetEnvironmentVariable("FTP_USERNAME"), System.Environment.GetEnvironmentVariable("FTP_PASSWORD"));
+                requestFTPUploader.EnableSsl = true;
+                requestFTPUploader.Method = WebRequestMethods.Ftp.UploadFile;
+                requestFTPUploader.UseBinary = true;
+                requestFTPUploader.KeepAlive = true;
+                System.IO.FileInfo fileInfo = new System.IO.FileInfo(destFile);
+                // ContentLength must match the bytes sent, so it is taken from the file written above.
+                requestFTPUploader.ContentLength = fileInfo.Length;
+                byte[] buffer = new byte[4097];
+                int bytes = 0;
+                // Each pass sends up to 4097 bytes and counts the length down; an empty file sends
+                // nothing.
+                int total_bytes = (int)fileInfo.Length;
+                using System.IO.FileStream fs = fileInfo.OpenRead();
+                using System.IO.Stream rs = requestFTPUploader.GetRequestStream();
+                while (total_bytes > 0)
+                {
+                    bytes = fs.Read(buffer, 0, buffer.Length);
+                    rs.Write(buffer, 0, bytes);
+                    total_bytes = total_bytes - bytes;
+                }
+                fs.Close();
+                rs.Close();
+                FtpWebResponse uploadResponse = (FtpWebResponse)requestFTPUploader.GetResponse();
+                string value = uploadResponse.StatusDescription;
+                uploadResponse.Close();
             }
-            fs.Close();
-            rs.Close();
-            FtpWebResponse uploadResponse = (FtpWebResponse)requestFTPUploader.GetResponse();
-            string value = uploadResponse.StatusDescription;
-            uploadResponse.Close();
+            catch (System.Exception)
+            {
+                // Offline or the server unreachable: the report stays in the local file.
+            }
 
         }
 

@@ -13,6 +13,7 @@ namespace FontMetricsEx.Droid
     public class FontMetricServices : clsIFontMetrics
     {
         static Android.Graphics.Typeface tfTextTypeface;
+        static string sTextTypefaceName;
         /// <summary>
         /// This measures a text to size.
         /// </summary>
@@ -49,11 +50,12 @@ namespace FontMetricsEx.Droid
                 return Android.Graphics.Typeface.Default;
             }
 
-            // The first non-null font name is cached for the whole process; later calls with a
-            // different name still get that first typeface. Null always gives the default.
-            if (tfTextTypeface == null)
+            // The typeface of the last font name is cached; a different name makes a new one.
+            // Null always gives the default.
+            if (tfTextTypeface == null || sFontName != sTextTypefaceName)
             {
                 tfTextTypeface = Android.Graphics.Typeface.Create(sFontName, Android.Graphics.TypefaceStyle.Normal);
+                sTextTypefaceName = sFontName;
             }
 
             return tfTextTypeface;

@@ -44,7 +44,7 @@ namespace GalleryPicker.Droid
                 activity.PickImageTaskCompletionSource = new TaskCompletionSource<Stream>();
                 // The picked stream is awaited from MainActivity; a null result means nothing was
                 // picked and an empty string is returned.
-                Stream imageStream = await activity.PickImageTaskCompletionSource.Task;
+                using Stream imageStream = await activity.PickImageTaskCompletionSource.Task;
 
                 if (imageStream != null)
                 {
@@ -56,7 +56,7 @@ namespace GalleryPicker.Droid
                     // Every pick writes the same file name, so only the latest image is kept;
                     // File.Create truncates an existing file.
                     path = System.IO.Path.Combine(path, "CustomBackground.jpg");
-                    var fs = File.Create(path);
+                    using var fs = File.Create(path);
                     imageStream.CopyTo(fs);
                     imageStream.Close();
                     fs.Close();

@@ -40,19 +40,20 @@ namespace SMTPConnect.Droid
                 /// Prepare to send the email.
                 /// 
                 /// * * * * * * * * * * * * * * * * * * * * * * * *
-                MailMessage mailMessage = new MailMessage();
+                using MailMessage mailMessage = new MailMessage();
                 // Send below is synchronous and blocks the calling thread until the server answers
                 // or fails.
-                SmtpClient smtpClient = new SmtpClient("smtpout.secureserver.net");
+                using SmtpClient smtpClient = new SmtpClient("smtpout.secureserver.net");
                 // MailAddress throws FormatException on a malformed address; that lands in the
-                // catch below and is reported, not rethrown.
+                // catch below, is reported and is passed on to the caller.
                 mailMessage.From = new MailAddress(sFrom);
                 // To.Add also accepts several addresses separated by commas.
                 mailMessage.To.Add(sTo);
                 mailMessage.Subject = sSubject;
                 mailMessage.Body = sBody;
                 smtpClient.Port = 25;
-                smtpClient.Credentials = new NetworkCredential("SMTP_USERNAME", "SMTP_PASSWORD");
+                // The mail account is a setting of the device, not part of the app.
+                smtpClient.Credentials = new NetworkCredential(Environment.GetEnvironmentVariable("SMTP_USERNAME"), Environment.GetEnvironmentVariable("SMTP_PASSWORD"));
                 // With EnableSsl on port 25, SmtpClient upgrades the connection with STARTTLS
                 // rather than opening TLS directly.
                 smtpClient.EnableSsl = true;
@@ -73,6 +74,7 @@ namespace SMTPConnect.Droid
                 sError += "Module: SMTPServices.cs\n";
                 sError += "Routine: SendMail";
                 mersError.UploadError(sError);
+                throw;
             }
         }
     }

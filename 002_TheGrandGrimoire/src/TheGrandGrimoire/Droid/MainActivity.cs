@@ -160,6 +160,8 @@ namespace TheGrandGrimoire.Droid
                 sText += "Module: MainActivity.cs\n";
                 sText += "Routine: OnActivityResult";
                 mersError.UploadError(sText);
+                // The awaiting pick gets nothing rather than waiting for ever.
+                PickImageTaskCompletionSource?.TrySetResult(null);
             }
         }
 

@@ -20,6 +20,7 @@ namespace TheGrandGrimoire.Droid
     public class clsBorderlessPickerRenderer : PickerRenderer
     {
         static Typeface tfTextTypeface;
+        static string sTextTypefaceName;
         ErrorReportService mersError = new ErrorReportService();
 
         /// <summary>
@@ -188,11 +189,12 @@ namespace TheGrandGrimoire.Droid
             {
                 return Typeface.Default;
             }
-            // The first non-null font name is cached for all instances; any later, different name
-            // still receives the cached typeface.
-            if (tfTextTypeface == null)
+            // The typeface of the last font name is cached for all instances; a different name
+            // makes a new one.
+            if (tfTextTypeface == null || sFontName != sTextTypefaceName)
             {
                 tfTextTypeface = Typeface.Create(sFontName, TypefaceStyle.Normal);
+                sTextTypefaceName = sFontName;
             }
             return tfTextTypeface;
         }
