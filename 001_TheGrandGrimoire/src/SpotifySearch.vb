@@ -104,12 +104,12 @@ Public Class SpotifySearch
 
         Try
 
-            ' The stored title is rewritten, so SearchMore reuses the already-replaced text. A
-            ' second pass finds no spaces to replace.
-            msTitleSearch = msTitleSearch.Replace(" ", "%20")
+            ' The stored title stays as typed and is encoded for each request, so SearchMore sends
+            ' the same text and characters such as & # + stay part of the title.
+            Dim sTitleQuery As String = Uri.EscapeDataString(msTitleSearch)
 
 
-            Dim httpWebRequest2 As HttpWebRequest = CType(WebRequest.Create(New Uri("https://api.spotify.com/v1/search?q=" & msTitleSearch & "&type=track&offset=" & miOffSetSearch.ToString)), HttpWebRequest)
+            Dim httpWebRequest2 As HttpWebRequest = CType(WebRequest.Create(New Uri("https://api.spotify.com/v1/search?q=" & sTitleQuery & "&type=track&offset=" & miOffSetSearch.ToString)), HttpWebRequest)
 
             httpWebRequest2.PreAuthenticate = True
             httpWebRequest2.ContentType = "application/json"
@@ -118,12 +118,13 @@ Public Class SpotifySearch
             ' that failure returns False.
             httpWebRequest2.Headers(HttpRequestHeader.Authorization) = "Bearer " + GetAccessToken()
 
-            Dim wresponse As WebResponse = httpWebRequest2.GetResponse()
+            Using wresponse As WebResponse = httpWebRequest2.GetResponse()
 
-            Dim reader = New StreamReader(wresponse.GetResponseStream()).ReadToEnd()
+                Dim reader = New StreamReader(wresponse.GetResponseStream()).ReadToEnd()
 
-            ' Replaces AllTracks with this page only; earlier pages are not kept.
-            AllTracks = Newtonsoft.Json.JsonConvert.DeserializeObject(Of TrackInfoObject)(reader)
+                ' Replaces AllTracks with this page only; earlier pages are not kept.
+                AllTracks = Newtonsoft.Json.JsonConvert.DeserializeObject(Of TrackInfoObject)(reader)
+            End Using
 
         Catch ex As Exception
             blRet = False
@@ -284,9 +285,12 @@ Public Class SpotifySearch
 
         Catch webEx As WebException
 
-            Using reader = New StreamReader(webEx.Response.GetResponseStream())
-                Console.WriteLine(reader.ReadToEnd())
-            End Using
+            ' A failure with no reply, such as no network, has nothing to print.
+            If webEx.Response IsNot Nothing Then
+                Using reader = New StreamReader(webEx.Response.GetResponseStream())
+                    Console.WriteLine(reader.ReadToEnd())
+                End Using
+            End If
 
         End Try
 
@@ -309,9 +313,16 @@ Public Class SpotifySearch
             Dim spotifyAuthTokenRequest = DirectCast(WebRequest.Create(SpotifyAuthToken), HttpWebRequest)
 
             spotifyAuthTokenRequest.Method = "POST"
-            spotifyAuthTokenRequest.ContentType = "application/json"
+            spotifyAuthTokenRequest.ContentType = "application/x-www-form-urlencoded"
             spotifyAuthTokenRequest.Accept = "application/json"
             spotifyAuthTokenRequest.Headers.Add("Authorization", "Basic " & authorization)
+
+            ' The service takes the grant in a form body, as GetAccessToken sends it.
+            Dim data = System.Text.Encoding.ASCII.GetBytes("grant_type=client_credentials")
+            spotifyAuthTokenRequest.ContentLength = data.Length
+            Using requestStream = spotifyAuthTokenRequest.GetRequestStream()
+                requestStream.Write(data, 0, data.Length)
+            End Using
 
             Dim spotifyAuthTokenResponse As HttpWebResponse = DirectCast(spotifyAuthTokenRequest.GetResponse(), HttpWebResponse)
 
@@ -325,9 +336,11 @@ Public Class SpotifySearch
 
         Catch webEx As WebException
 
-            Using reader = New StreamReader(webEx.Response.GetResponseStream())
-                Console.WriteLine(reader.ReadToEnd())
-            End Using
+            If webEx.Response IsNot Nothing Then
+                Using reader = New StreamReader(webEx.Response.GetResponseStream())
+                    Console.WriteLine(reader.ReadToEnd())
+                End Using
+            End If
 
         End Try
 

@@ -207,8 +207,9 @@ Public Class clsADOLite
                 'Keep the SQL statement in case it's needed for debug
                 msSQLStatement = Source
 
-                'Get the name of the table
-                iStartPos = msSQLStatement.IndexOf("[")
+                'Get the name of the table, looking for a bracket only after FROM so a bracketed
+                'column name is not taken for it
+                iStartPos = msSQLStatement.IndexOf("[", msSQLStatement.ToUpper().IndexOf("FROM") + 1)
 
                 If (iStartPos > -1) Then
                     'Then it's wrapped in square brackets, as in ADO
@@ -222,8 +223,8 @@ Public Class clsADOLite
                     iStartPos = msSQLStatement.ToUpper().IndexOf("FROM")
                     msTableName = msSQLStatement.Substring(iStartPos + 4).Trim
 
-                    'Get to the end of the first word
-                    msTableName = msTableName.Substring(0, msTableName.IndexOf(" "))
+                    'Get to the end of the first word, which may also end the statement
+                    msTableName = msTableName.Split(" "c, ";"c)(0)
 
                 End If
 
@@ -340,6 +341,8 @@ Public Class clsADOLite
                         End If
 
                     Next
+                    'The search key may be the last field, leaving a comma at the end
+                    sSQLSection = sSQLSection.TrimEnd(","c)
 
                     'Create the full SQL statement
                     sSQLFull = sSQLTop & sSQLSection

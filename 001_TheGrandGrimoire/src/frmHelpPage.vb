@@ -85,9 +85,9 @@ Public Class Tutorial
             ' at an offset of 8.4375, 6.
             lblTutMessage = New Label With {.HeightRequest = imgTutBubble.HeightRequest * 0.9, .WidthRequest = imgTutBubble.WidthRequest * 0.9, .FontSize = 15 * gdblResizeHeight, .Margin = New Thickness(imgTutBubble.WidthRequest * 0.05, imgTutBubble.HeightRequest * 0.05, 0, 0)}
             ablTutorial.Children.Add(lblTutMessage)
-            ' The wizard's top margin is 0.65 of the bubble height before resizing, so it overlaps
-            ' the lower part of the bubble.
-            imgWizTutorial = New Image With {.HeightRequest = imgTutBubble.HeightRequest, .WidthRequest = imgTutBubble.WidthRequest, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(ablTutorial.WidthRequest * 0.15, imgTutBubble.HeightRequest * 0.65, 0, 0)), .Source = ImageSource.FromFile("WizTutorial.png")}
+            ' The wizard's top margin is 0.65 of the bubble height, so it overlaps the lower part of
+            ' the bubble. Both sizes are already resized, as for the label above.
+            imgWizTutorial = New Image With {.HeightRequest = imgTutBubble.HeightRequest, .WidthRequest = imgTutBubble.WidthRequest, .Aspect = Aspect.AspectFit, .Margin = New Thickness(ablTutorial.WidthRequest * 0.15, imgTutBubble.HeightRequest * 0.65, 0, 0), .Source = ImageSource.FromFile("WizTutorial.png")}
             ablTutorial.Children.Add(imgWizTutorial)
 
             ' The wizard was added last and would draw on top. Raising the bubble and then the
@@ -156,7 +156,7 @@ Public Class frmHelpPage
         Try
             Application.Current.MainPage = New frmSpellListPage
         Catch ex As Exception
-
+            CriticalError(ex)
         End Try
         Return True
     End Function

@@ -7,7 +7,7 @@ Public Class frmPreferences
 
     Private mbLoadScreen As Boolean = False
     Private miPrevIndex As Integer = 0
-    Private msCustBackFormat As String = String.Empty
+    Private msCustBackFormat As String = gstPurchasedFormats.sCustomBackFormat
     Private msReturn As String = ""
 
     Dim ablBackground As AbsoluteLayout
@@ -368,9 +368,10 @@ Public Class frmPreferences
                 imgPreview.Source = ImageSource.FromFile("Background.jpg")
             ElseIf pkrBackgrounds.SelectedIndex = 6 Then
                 ' An empty result means no picture was chosen. The picker then goes back to the
-                ' last index that was confirmed.
-                msCustBackFormat = Await DependencyService.Get(Of IPicturePicker)().GetImageFromGallery()
-                If msCustBackFormat.Length > 0 Then
+                ' last index that was confirmed, and the stored format is kept.
+                Dim sPickedFormat As String = Await DependencyService.Get(Of IPicturePicker)().GetImageFromGallery()
+                If sPickedFormat.Length > 0 Then
+                    msCustBackFormat = sPickedFormat
                     Call LoadCustomGraphic()
                     ' miPrevIndex changes only after a successful preview, so a cancel always
                     ' returns to a choice that really shows something.

@@ -101,6 +101,8 @@ Public Class frmSelectScreen
             If LoadDatabase() Then
                 Application.Current.MainPage = New frmSpellListPage
             Else
+                ' The book was not opened, so another tap may try again.
+                mbSpellClicked = False
                 Await DisplayAlert(String.Empty, "There is not enough free space to open the database.", "OK")
             End If
 
@@ -866,7 +868,8 @@ Public Class frmSelectScreen
             Else
                 imgLeftSlide.Source = gstSelectedBook.srcImageSource
             End If
-            'Start animation
+            'Start animation; a tap on an arrow while it runs is ignored
+            mbNextSlidClicked = True
             timAnimateSlide.StartTimer()
 
         Catch ex As Exception
@@ -895,6 +898,7 @@ Public Class frmSelectScreen
             'Change slide to new back grounds
             If bStopTimer Then
                 timAnimateSlide.StopTimer()
+                mbNextSlidClicked = False
                 lblSpellBookTitle.Text = gstSelectedBook.sSpellBookName
                 'Reset the actions arrows silver.
                 imgLeftArrow.Source = ImageSource.FromFile("ArrowLeftSilver.png")

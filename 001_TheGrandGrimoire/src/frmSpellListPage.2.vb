@@ -178,7 +178,7 @@ Partial Public Class frmSpellListPage
 
             ' Animation is switched on up front, so the gif plays as soon as the image is made
             ' visible. It starts hidden beside imgClearFields.
-            imgClearFieldsAnimate = New Image With {.ClassId = "imgClearFieldsAnimate", .IsVisible = False, .IsAnimationPlaying = True, .Source = ImageSource.FromFile("ClearFieldsAnimate.gif"), .HeightRequest = 61 * gdblResizeHeight, .MinimumHeightRequest = .HeightRequest, .WidthRequest = 75 * gdblResizeWidth, .MinimumWidthRequest = Me.WidthRequest, .Margin = ReturnResizedMargin(New Thickness(207, 80, 0, 0))}
+            imgClearFieldsAnimate = New Image With {.ClassId = "imgClearFieldsAnimate", .IsVisible = False, .IsAnimationPlaying = True, .Source = ImageSource.FromFile("ClearFieldsAnimate.gif"), .HeightRequest = 61 * gdblResizeHeight, .MinimumHeightRequest = .HeightRequest, .WidthRequest = 75 * gdblResizeWidth, .MinimumWidthRequest = .WidthRequest, .Margin = ReturnResizedMargin(New Thickness(207, 80, 0, 0))}
             ablSearchBox.Children.Add(imgClearFieldsAnimate)
 
             imgSearch = New Image With {.ClassId = "imgSearch", .HeightRequest = 50 * gdblResizeHeight, .WidthRequest = 100 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(280, 100, 0, 0)), .Source = ImageSource.FromFile("SearchDefault.png")}
@@ -289,7 +289,7 @@ Partial Public Class frmSpellListPage
             lblAvailableSoon = New Label With {.TextColor = Color.Transparent, .ClassId = "lblAvailableSoon", .FontSize = 18 * gdblResizeHeight, .FontFamily = sMyFont, .Text = "Coming Soon", .HeightRequest = 24 * gdblResizeHeight, .WidthRequest = 400 * gdblResizeWidth, .HorizontalTextAlignment = TextAlignment.Center, .Margin = ReturnResizedMargin(New Thickness(0, 300, 0, 0))}
             ablCustomSpells.Children.Add(lblAvailableSoon)
 
-            ablSearchBox.Children.Add(lblSortByDisplay)
+            ablBackground.Children.Add(ablCustomSpells)
 
             ablInputBox = New AbsoluteLayout With {.ClassId = "ablInputBox ", .backgroundColor = Color.Black, .HeightRequest = 300 * gdblResizeHeight, .WidthRequest = 400 * gdblResizeWidth, .IsVisible = False, .Margin = ReturnResizedMargin(New Thickness(0, 150, 0, 0))}
             imgInputBoxBackground = New Image With {.ClassId = "imgInputBoxBackground ", .HeightRequest = 300 * gdblResizeHeight, .WidthRequest = 400 * gdblResizeWidth, .Aspect = Aspect.Fill, .Margin = ReturnResizedMargin(New Thickness(0, 0, 0, 0)), .Source = ImageSource.FromFile("Button4.png")}

@@ -714,7 +714,8 @@ Partial Public Class frmSpellListPage
     Private Sub AddRowToGridSpellListIOS()
 
         Dim iPercentComplete As Integer
-        Dim lKey As Long = 0
+        ' Kept between calls, so the end of the records still knows the key of the last row read.
+        Static lKey As Long = 0
         Dim sLevel As String = String.Empty
         Dim sSpellName As String = String.Empty
         Dim sKey As String = String.Empty
@@ -811,23 +812,20 @@ Partial Public Class frmSpellListPage
                 Me.mgrdSpellList.Children.Add(chkSpells, 0, miSpellCount - 1)
                 Me.mgrdSpellList.Children.Add(lblSpell, 1, miSpellCount - 1)
 
-
-            Else
-
-                mrsSearch.MoveNext()
-                ' Reads the next row from a 50 ms one-shot timer instead of looping, so the
-                ' progress label can repaint between rows. Returning False stops the timer after
-                ' one tick.
-                Device.StartTimer(New TimeSpan(0, 0, 0, 0, 50),
-                    Function()
-
-                        AddRowToGridSpellListIOS()
-
-                        ' True = Repeat again, False = Stop the timer.
-                        Return False
-                    End Function)
-
             End If
+
+            mrsSearch.MoveNext()
+            ' Reads the next row from a 50 ms one-shot timer instead of looping, so the
+            ' progress label can repaint between rows. Returning False stops the timer after
+            ' one tick.
+            Device.StartTimer(New TimeSpan(0, 0, 0, 0, 50),
+                Function()
+
+                    AddRowToGridSpellListIOS()
+
+                    ' True = Repeat again, False = Stop the timer.
+                    Return False
+                End Function)
 
         Catch ex As Exception
             modTheGrandGrimoire.CriticalError(ex)

@@ -114,11 +114,11 @@ Partial Public Class frmSpellListPage
     End Sub
 
     ''' <summary>
-    ''' Any string with no non-digit characters passes, so an empty string returns True. Signs,
-    ''' spaces and decimal points return False.
+    ''' Only digits that make a whole number CInt can take pass, so an empty string or one too
+    ''' long returns False. Signs, spaces and decimal points return False.
     ''' </summary>
     Function IsNumeric(ByVal sValue As String) As Boolean
-        IsNumeric = True
+        IsNumeric = Integer.TryParse(sValue, Nothing)
         Try
             For Each [cChar] As Char In sValue.ToCharArray
                 IsNumeric = IsNumeric AndAlso Char.IsDigit([cChar])

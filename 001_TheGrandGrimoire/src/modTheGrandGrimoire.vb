@@ -211,7 +211,8 @@ Public Module modTheGrandGrimoire
 
             i = sEmailAddress.IndexOf("@")
 
-            If sEmailAddress.IndexOf(".", i) = i + 1 Then
+            ' The domain needs a dot, and not straight after the @.
+            If sEmailAddress.IndexOf(".", i) < i + 2 Then
                 IsValidEmail = "Invalid Email format - invalid internet provider name."
                 Exit Function
             End If

@@ -30,6 +30,17 @@ Public Class ADOLiteTests
     End Sub
 
     <Fact>
+    Public Sub QueryEndingWithItsTableOpens()
+        Dim adoConn = NewDatabase()
+        Dim rs As New clsADOLite.Recordset
+        rs.Open("SELECT * FROM Spells;", adoConn)
+
+        Assert.Equal(3, rs.RecordCount)
+        rs.Close()
+        adoConn.Close()
+    End Sub
+
+    <Fact>
     Public Sub EmptyResultIsAtBothEnds()
         Dim adoConn = NewDatabase()
         Dim rs As New clsADOLite.Recordset

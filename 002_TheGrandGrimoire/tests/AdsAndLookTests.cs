@@ -39,6 +39,9 @@ namespace TheGrandGrimoire.Droid.Tests
             Assert.Equal(iShows + 1, Spy.Shows);
             SearchName("Glass");
             Assert.Equal(iShows + 2, Spy.Shows);
+            // The count-down ad restarts the timer, which then shows one ad an interval.
+            Do("wait 1200000");
+            Assert.Equal(iShows + 3, Spy.Shows);
         }
 
         [Fact]

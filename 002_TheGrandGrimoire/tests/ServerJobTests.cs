@@ -80,8 +80,7 @@ namespace TheGrandGrimoire.Droid.Tests
         {
             Start();
             var spotify = new SpotifySearch { ClientID = "client", ClientSecret = "secret" };
-            // GetAccessToken2 sends no grant, so the service refuses it.
-            Assert.Equal(string.Empty, spotify.GetAccessToken2());
+            Assert.Matches("^[0-9A-F]{32}$", spotify.GetAccessToken2());
 
             Assert.True(spotify.Search("Dragon Song"));
             Assert.Equal("Dragon Song", spotify.AllTracks.tracks.items.Single().name);
@@ -93,6 +92,8 @@ namespace TheGrandGrimoire.Droid.Tests
             Assert.Equal((20, 2), (spotify.AllTracks.tracks.offset, spotify.AllTracks.tracks.items.Count));
             Assert.Null(spotify.AllTracks.tracks.next);
 
+            Assert.True(spotify.Search("Sword + Spell"));
+            Assert.Equal("Sword + Spell", spotify.AllTracks.tracks.items.Single().name);
             Assert.True(spotify.Search("no such title"));
             Assert.Empty(spotify.AllTracks.tracks.items);
             spotify.ClientSecret = string.Empty;

@@ -61,6 +61,8 @@ namespace TheGrandGrimoire.Droid.Tests
             Assert.Contains("[ ] Wired Charm (Level: 3)", sScreen);
             Assert.DoesNotContain("Kinetic Spark", sScreen);
             Assert.Contains("Level: Special", Do("tap imgClearFields", "wait 1500", "pick pkrSpellLevel 1", "tap imgSearch", "wait 200"));
+            // A To too large for a whole number is no range, so every spell is asked for.
+            Assert.Contains("Are you sure you want to search all spells?", Do("tap imgClearFields", "wait 1500", "type txtISPPEFrom 10", "type txtISPPETo 99999999999", "tap imgSearch"));
         }
 
         [Fact]
@@ -93,6 +95,9 @@ namespace TheGrandGrimoire.Droid.Tests
             string sScreen = Do("tap imgSort", "tap lblSortByName");
             Assert.Contains("label (lblSortByDisplay) Name", sScreen);
             Assert.Contains("17.1 [ ] Bone Chorus (Level: 5)", sScreen);
+            // The sort label stands once in the search box, and the custom spells panel is on the page.
+            Assert.Single(Phone.Page.Descendants(), e => e.ClassId == "lblSortByDisplay");
+            Assert.Single(Phone.Page.Descendants(), e => e.ClassId == "ablCustomSpells");
         }
 
         [Fact]
