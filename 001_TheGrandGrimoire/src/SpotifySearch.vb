@@ -265,8 +265,10 @@ Public Class SpotifySearch
             Dim grantType = "grant_type=client_credentials"
 
             Dim data = System.Text.Encoding.ASCII.GetBytes(grantType)
-            spotifyAuthTokenRequest.Headers("ContentLength") = data.Length
-            spotifyAuthTokenRequest.GetRequestStream().Write(data, 0, data.Length)
+            spotifyAuthTokenRequest.ContentLength = data.Length
+            Using requestStream = spotifyAuthTokenRequest.GetRequestStream()
+                requestStream.Write(data, 0, data.Length)
+            End Using
 
             Dim responseContent As String = String.Empty
             Using responseStream = DirectCast(spotifyAuthTokenRequest.GetResponse(), HttpWebResponse).GetResponseStream

@@ -199,9 +199,9 @@ Public Class frmHelpPage
         End Try
     End Sub
 
-    Private Sub imgComment_Tapped(ByVal sender As Object, ByVal e As Object)
+    Private Async Sub imgComment_Tapped(ByVal sender As Object, ByVal e As Object)
         Try
-            Launcher.OpenAsync(New Uri("https://www.facebook.com/pages/Example-Community/100000000000000"))
+            Await Launcher.OpenAsync(New Uri("https://www.facebook.com/pages/Example-Community/100000000000000"))
         Catch ex As Exception
             CriticalError(ex)
         End Try
