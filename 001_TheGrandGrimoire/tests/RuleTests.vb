@@ -26,15 +26,9 @@ Public Class ADOLiteTests
         Assert.False(rs.BOF)
         Assert.Equal({"Alpha1", "Beta2", "Gamma3"}, lstNames)
         rs.Close()
-        adoConn.Close()
-    End Sub
 
-    <Fact>
-    Public Sub QueryEndingWithItsTableOpens()
-        Dim adoConn = NewDatabase()
-        Dim rs As New clsADOLite.Recordset
+        ' A query may end with its table.
         rs.Open("SELECT * FROM Spells;", adoConn)
-
         Assert.Equal(3, rs.RecordCount)
         rs.Close()
         adoConn.Close()
