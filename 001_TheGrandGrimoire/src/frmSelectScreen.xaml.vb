@@ -868,7 +868,7 @@ Public Class frmSelectScreen
             Else
                 imgLeftSlide.Source = gstSelectedBook.srcImageSource
             End If
-            'Start animation; a tap on an arrow while it runs is ignored
+            'Start animation; the next tap on an arrow while it runs is ignored
             mbNextSlidClicked = True
             timAnimateSlide.StartTimer()
 
