@@ -536,7 +536,7 @@ Public Class clsADOLite
             Public bUnique As Boolean
             Public sFieldName As String
             Public eDataType As DataTypeEnum
-            Public sDeFaultValue As String
+            Public sDefaultValue As String
             Public iMaxLength As Integer
         End Structure
 
@@ -708,7 +708,7 @@ Public Class clsADOLite
             Public bUnique As Boolean
             Public sFieldName As String
             Public eDataType As DataTypeEnum
-            Public sDeFaultValue As String
+            Public sDefaultValue As String
             Public iMaxLength As Integer
         End Structure
 

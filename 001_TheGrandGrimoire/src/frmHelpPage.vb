@@ -107,13 +107,13 @@ Public Class frmHelpPage
 
     Dim ablBackground As AbsoluteLayout
     Dim scvHelpInfo As ScrollView
-    Dim ablBottoBackground As AbsoluteLayout
+    Dim ablBottomBackground As AbsoluteLayout
     Dim ablWait As AbsoluteLayout
 
     Dim imgInfo As Image
     Dim imgBackButton As Image
     Dim imgComment As Image
-    Dim lblbHelpInfo2 As Label
+    Dim lblHelpInfo As Label
     Dim lblLoadingFormat As Label
 
     Dim tgrBack As TapGestureRecognizer = New TapGestureRecognizer
@@ -133,14 +133,14 @@ Public Class frmHelpPage
             scvHelpInfo = New ScrollView() With {.WidthRequest = giAppWidth, .HeightRequest = 470 * gdblResizeHeight}
             ablBackground.Children.Add(scvHelpInfo)
 
-            ablBottoBackground = New AbsoluteLayout() With {.WidthRequest = giAppWidth, .HeightRequest = 170 * gdblResizeHeight, .Margin = ReturnResizedMargin(New Thickness(0, 470, 0, 0))}
+            ablBottomBackground = New AbsoluteLayout() With {.WidthRequest = giAppWidth, .HeightRequest = 170 * gdblResizeHeight, .Margin = ReturnResizedMargin(New Thickness(0, 470, 0, 0))}
 
             AddHandler tgrBack.Tapped, AddressOf imgBackButton_Tapped
             AddHandler tgrComment.Tapped, AddressOf imgComment_Tapped
             Call LoadControls()
 
             ' The bar is added after the scroll view, so it comes later in child order.
-            ablBackground.Children.Add(ablBottoBackground)
+            ablBackground.Children.Add(ablBottomBackground)
             Content = ablBackground
 
         Catch ex As Exception
@@ -168,14 +168,14 @@ Public Class frmHelpPage
 
             imgBackButton = New Image() With {.HeightRequest = 86 * gdblResizeHeight, .WidthRequest = 86 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Source = ImageSource.FromFile("BackButon.png"), .Margin = ReturnResizedMargin(New Thickness(9, 80, 0, 0))}
             imgBackButton.GestureRecognizers.Add(tgrBack)
-            ablBottoBackground.Children.Add(imgBackButton)
+            ablBottomBackground.Children.Add(imgBackButton)
 
             imgComment = New Image() With {.HeightRequest = 86 * gdblResizeHeight, .WidthRequest = 196 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Source = ImageSource.FromFile("Comment.png"), .Margin = ReturnResizedMargin(New Thickness(194, 80, 0, 0))}
             imgComment.GestureRecognizers.Add(tgrComment)
-            ablBottoBackground.Children.Add(imgComment)
+            ablBottomBackground.Children.Add(imgComment)
 
-            lblbHelpInfo2 = New Label() With {.Text = "If you enjoy our app, please show your support by purchasing. As always comments and suggestions are welcome, as we strive to make improvements to make your experience better.", .TextColor = Color.White, .WidthRequest = 377 * gdblResizeWidth, .HeightRequest = 80 * gdblResizeHeight, .Margin = ReturnResizedMargin(New Thickness(13, 0, 0, 0))}
-            ablBottoBackground.Children.Add(lblbHelpInfo2)
+            lblHelpInfo = New Label() With {.Text = "If you enjoy our app, please show your support by purchasing. As always comments and suggestions are welcome, as we strive to make improvements to make your experience better.", .TextColor = Color.White, .WidthRequest = 377 * gdblResizeWidth, .HeightRequest = 80 * gdblResizeHeight, .Margin = ReturnResizedMargin(New Thickness(13, 0, 0, 0))}
+            ablBottomBackground.Children.Add(lblHelpInfo)
 
             lblLoadingFormat = New Label With {.Text = "Loading...", .HeightRequest = 17 * gdblResizeHeight, .WidthRequest = 65 * gdblResizeWidth, .Margin = ReturnResizedMargin(New Thickness(170, 316, 0, 0))}
             ablWait.Children.Add(lblLoadingFormat)

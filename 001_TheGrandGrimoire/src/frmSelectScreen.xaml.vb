@@ -8,7 +8,7 @@ Public Class frmSelectScreen
 
 
     Private mlst_psSpellBooks As New List(Of stSpellBooks)
-    Private mbNextSlidClicked As Boolean = False,
+    Private mbNextSlideClicked As Boolean = False,
             mbSpellClicked As Boolean = False
     Private miTotalTapped As Integer = 0,
             miSelectedIndex As Integer = 0
@@ -282,13 +282,13 @@ Public Class frmSelectScreen
 
 #Region "Show Legal Info Tapped"
     Private Sub lblShowLegalInfo_Tapped(s As Object, e As Object)
-        Dim lblTest As Label, sShowLegal As String
+        Dim lblLegal As Label, sShowLegal As String
         Try
-            'Set test to s sent to the subrotuine
-            lblTest = s
+            'The tapped legal label
+            lblLegal = s
 
             'Select the data to show.
-            If lblTest.ClassId = "lblPrivacyPolicy" Then sShowLegal = App.PrivacyPolicy Else sShowLegal = If(lblTest.ClassId = "lblTermsOfUse", App.TermsOfUse, App.SubscriptionInfo)
+            If lblLegal.ClassId = "lblPrivacyPolicy" Then sShowLegal = App.PrivacyPolicy Else sShowLegal = If(lblLegal.ClassId = "lblTermsOfUse", App.TermsOfUse, App.SubscriptionInfo)
 
             'Load the label for the iOS device one time.
             If Device.RuntimePlatform = Device.iOS Then
@@ -353,9 +353,9 @@ Public Class frmSelectScreen
             If mbSpellClicked Then Exit Sub
             mbSpellClicked = True
             If msCurrentSlide = "imgLeftSlide" Then
-                imgLeftSlide.Source = gstSelectedBook.srcHightlightSource
+                imgLeftSlide.Source = gstSelectedBook.srcHighlightSource
             Else
-                imgRightSlide.Source = gstSelectedBook.srcHightlightSource
+                imgRightSlide.Source = gstSelectedBook.srcHighlightSource
             End If
 
             'Save selected type
@@ -789,8 +789,8 @@ Public Class frmSelectScreen
         Dim eDirection As SwipeDirection
         Try
             'Slide shows new image is larger and clicking twice the 2nd slide shows 3rd image
-            If mbNextSlidClicked Then
-                mbNextSlidClicked = False
+            If mbNextSlideClicked Then
+                mbNextSlideClicked = False
                 Exit Sub
             End If
 
@@ -869,7 +869,7 @@ Public Class frmSelectScreen
                 imgLeftSlide.Source = gstSelectedBook.srcImageSource
             End If
             'Start animation; the next tap on an arrow while it runs is ignored
-            mbNextSlidClicked = True
+            mbNextSlideClicked = True
             timAnimateSlide.StartTimer()
 
         Catch ex As Exception
@@ -898,7 +898,7 @@ Public Class frmSelectScreen
             'Change slide to new back grounds
             If bStopTimer Then
                 timAnimateSlide.StopTimer()
-                mbNextSlidClicked = False
+                mbNextSlideClicked = False
                 lblSpellBookTitle.Text = gstSelectedBook.sSpellBookName
                 'Reset the actions arrows silver.
                 imgLeftArrow.Source = ImageSource.FromFile("ArrowLeftSilver.png")

@@ -26,18 +26,18 @@ Partial Public Class frmSpellListPage
 
             Dim FileImageSource As ImageSource
 
-            Dim srcBackgound As String = "Background.jpg"
+            Dim srcBackground As String = "Background.jpg"
 
             ' All three tests must hold for the optional background to replace the default. A key
             ' of 0 or 6 always keeps Background.jpg. The key is one-based, so key 3 reads
             ' gsBackgroundsIndex(2).
             If giBackgroundKey > 0 And gstPurchasedFormats.bAll And giBackgroundKey <> 6 Then
 
-                srcBackgound = "OptBackground" + gsBackgroundsIndex(giBackgroundKey - 1) + ".jpg"
+                srcBackground = "OptBackground" + gsBackgroundsIndex(giBackgroundKey - 1) + ".jpg"
 
             End If
 
-            FileImageSource = ImageSource.FromFile(srcBackgound)
+            FileImageSource = ImageSource.FromFile(srcBackground)
 
             ' The background is sized to the screen height and app width directly, without the
             ' resize factors, and it is added first so every later child is drawn over it.
@@ -50,21 +50,21 @@ Partial Public Class frmSpellListPage
             imgMainMenu = New Image With {.ClassId = "imgMainMenu", .HeightRequest = 54 * gdblResizeHeight, .WidthRequest = 55 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(4, 545, 0, 0)), .Source = ImageSource.FromFile("MainScreenButton.png")}
             ' Taps go through recognizers held at page level, so the same recognizer instance must
             ' not be added to an unrelated view.
-            imgMainMenu.gestureRecognizers.Add(tgrMainMenu)
+            imgMainMenu.GestureRecognizers.Add(tgrMainMenu)
             ablBackground.Children.Add(imgMainMenu)
 
             imgHelp = New Image With {.ClassId = "imgHelp", .HeightRequest = 54 * gdblResizeHeight, .WidthRequest = 55 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(331, 545, 0, 0)), .Source = ImageSource.FromFile("HelpButton.png")}
-            imgHelp.gestureRecognizers.Add(tgrHelp)
+            imgHelp.GestureRecognizers.Add(tgrHelp)
             ablBackground.Children.Add(imgHelp)
 
             ' Height scaling is used for both sides so the arrow stays square on any aspect ratio.
             ' The previous arrow starts hidden and the next arrow starts shown.
             imgTopBoxPrev = New Image With {.ClassId = "imgTopBoxPrev", .IsVisible = False, .HeightRequest = 35 * gdblResizeHeight, .WidthRequest = 35 * gdblResizeHeight, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(0, 62.5, 0, 0)), .Source = ImageSource.FromFile("ArrowLeftBlue.png")}
-            imgTopBoxPrev.gestureRecognizers.Add(tgrTopBoxPrev)
+            imgTopBoxPrev.GestureRecognizers.Add(tgrTopBoxPrev)
             ablBackground.Children.Add(imgTopBoxPrev)
 
             imgTopBoxNext = New Image With {.ClassId = "imgTopBoxNext", .HeightRequest = 35 * gdblResizeHeight, .WidthRequest = 35 * gdblResizeHeight, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(365, 62.5, 0, 0)), .Source = ImageSource.FromFile("ArrowRightBlue.png")}
-            imgTopBoxNext.gestureRecognizers.Add(tgrTopBoxNext)
+            imgTopBoxNext.GestureRecognizers.Add(tgrTopBoxNext)
             ablBackground.Children.Add(imgTopBoxNext)
 
             ' Example: with mdblOriginalResize 1.5 and miOriginalScreenHeight 800, the ad area is
@@ -91,7 +91,7 @@ Partial Public Class frmSpellListPage
             ' right in the lower half. With a 400 wide, 80 tall overlay it is 100 by 40 at left
             ' 300, top 40. It uses giScreenWidth, which is also the overlay's width, so changing
             ' one without the other moves it off the edge.
-            btnCancelSpellSearch = New Button With {.Text = "Cancel", .BackgroundColor = Color.Gray, .TextColor = Color.Black, .ClassId = "lblSpellSearchProgress", .HeightRequest = ablSpellSearchIOs.HeightRequest / 2, .WidthRequest = ablSpellSearchIOs.WidthRequest * 0.25, .FontSize = 20 * gdblResizeHeight, .FontAttributes = FontAttributes.Bold, .Margin = New Thickness(giScreenWidth - (ablSpellSearchIOs.Widthrequest * 0.25), (ablSpellSearchIOs.HeightRequest / 2), 0, 0)}
+            btnCancelSpellSearch = New Button With {.Text = "Cancel", .BackgroundColor = Color.Gray, .TextColor = Color.Black, .ClassId = "lblSpellSearchProgress", .HeightRequest = ablSpellSearchIOs.HeightRequest / 2, .WidthRequest = ablSpellSearchIOs.WidthRequest * 0.25, .FontSize = 20 * gdblResizeHeight, .FontAttributes = FontAttributes.Bold, .Margin = New Thickness(giScreenWidth - (ablSpellSearchIOs.WidthRequest * 0.25), (ablSpellSearchIOs.HeightRequest / 2), 0, 0)}
             ablSpellSearchIOs.Children.Add(btnCancelSpellSearch)
             ' The label fills the whole overlay and was added first. Raising the button keeps it
             ' drawn and tappable above the label.
@@ -102,34 +102,34 @@ Partial Public Class frmSpellListPage
             ablSort = New AbsoluteLayout With {.ClassId = "ablSort", .HeightRequest = 271 * gdblResizeHeight, .WidthRequest = 339 * gdblResizeWidth, .IsVisible = False, .Margin = ReturnResizedMargin(New Thickness(27, 235, 0, 0))}
 
             imgSortClass = New Image With {.ClassId = "imgSortClass", .HeightRequest = 54 * gdblResizeHeight, .WidthRequest = 184 * gdblResizeWidth, .Aspect = Aspect.Fill, .Margin = ReturnResizedMargin(New Thickness(81, 0, 0, 0)), .Source = ImageSource.FromFile("ScrollButton.png")}
-            imgSortClass.gestureRecognizers.Add(tgrSortBy)
+            imgSortClass.GestureRecognizers.Add(tgrSortBy)
             ablSort.Children.Add(imgSortClass)
             ' Each label spans the whole panel width and is centered, so its text sits over the
             ' button image below it. The label also carries the recognizer, so a tap on the text
             ' still counts.
             lblSortByClass = New Label With {.ClassId = "lblSortByClass", .FontSize = 20 * gdblResizeHeight, .FontFamily = sMyFont, .Text = "Class", .HorizontalTextAlignment = TextAlignment.Center, .HeightRequest = 58 * gdblResizeHeight, .WidthRequest = ablSort.WidthRequest, .Margin = ReturnResizedMargin(New Thickness(0, 14, 0, 0))}
-            lblSortByClass.gestureRecognizers.Add(tgrSortBy)
+            lblSortByClass.GestureRecognizers.Add(tgrSortBy)
             ablSort.Children.Add(lblSortByClass)
 
             imgSortLevel = New Image With {.ClassId = "imgSortLevel", .HeightRequest = 54 * gdblResizeHeight, .WidthRequest = 184 * gdblResizeWidth, .Aspect = Aspect.Fill, .Margin = ReturnResizedMargin(New Thickness(81, 67, 0, 0)), .Source = ImageSource.FromFile("ScrollButton.png")}
-            imgSortLevel.gestureRecognizers.Add(tgrSortBy)
+            imgSortLevel.GestureRecognizers.Add(tgrSortBy)
             ablSort.Children.Add(imgSortLevel)
             lblSortByLevel = New Label With {.ClassId = "lblSortByLevel", .FontSize = 20 * gdblResizeHeight, .FontFamily = sMyFont, .Text = "Level", .HorizontalTextAlignment = TextAlignment.Center, .HeightRequest = 58 * gdblResizeHeight, .WidthRequest = ablSort.WidthRequest, .Margin = ReturnResizedMargin(New Thickness(0, 82, 0, 0))}
-            lblSortByLevel.gestureRecognizers.Add(tgrSortBy)
+            lblSortByLevel.GestureRecognizers.Add(tgrSortBy)
             ablSort.Children.Add(lblSortByLevel)
 
             imgSortName = New Image With {.ClassId = "imgSortName", .HeightRequest = 54 * gdblResizeHeight, .WidthRequest = 184 * gdblResizeWidth, .Aspect = Aspect.Fill, .Margin = ReturnResizedMargin(New Thickness(81, 137, 0, 0)), .Source = ImageSource.FromFile("ScrollButton.png")}
-            imgSortName.gestureRecognizers.Add(tgrSortBy)
+            imgSortName.GestureRecognizers.Add(tgrSortBy)
             ablSort.Children.Add(imgSortName)
             lblSortByName = New Label With {.ClassId = "lblSortByName", .FontSize = 20 * gdblResizeHeight, .FontFamily = sMyFont, .Text = "Spell Name", .HorizontalTextAlignment = TextAlignment.Center, .HeightRequest = 58 * gdblResizeHeight, .WidthRequest = ablSort.WidthRequest, .Margin = ReturnResizedMargin(New Thickness(0, 151, 0, 0))}
-            lblSortByName.gestureRecognizers.Add(tgrSortBy)
+            lblSortByName.GestureRecognizers.Add(tgrSortBy)
             ablSort.Children.Add(lblSortByName)
 
             imgSortSchool = New Image With {.ClassId = "imgSortSchool", .HeightRequest = 54 * gdblResizeHeight, .WidthRequest = 184 * gdblResizeWidth, .Aspect = Aspect.Fill, .Margin = ReturnResizedMargin(New Thickness(81, 208, 0, 0)), .Source = ImageSource.FromFile("ScrollButton.png")}
-            imgSortSchool.gestureRecognizers.Add(tgrSortBy)
+            imgSortSchool.GestureRecognizers.Add(tgrSortBy)
             ablSort.Children.Add(imgSortSchool)
             lblSortBySchool = New Label With {.ClassId = "lblSortBySchool", .FontSize = 20 * gdblResizeHeight, .FontFamily = sMyFont, .Text = "School", .HorizontalTextAlignment = TextAlignment.Center, .HeightRequest = 58 * gdblResizeHeight, .WidthRequest = ablSort.WidthRequest, .Margin = ReturnResizedMargin(New Thickness(0, 221, 0, 0))}
-            lblSortBySchool.gestureRecognizers.Add(tgrSortBy)
+            lblSortBySchool.GestureRecognizers.Add(tgrSortBy)
             ablSort.Children.Add(lblSortBySchool)
             ' This panel is added before ablSearchBox, which is 600 scaled units tall and is drawn
             ' above it. Showing the panel alone does not bring it to the front.
@@ -173,7 +173,7 @@ Partial Public Class frmSpellListPage
             imgSpellNameBracket = New Image With {.ClassId = "imgSpellNameBracket", .HeightRequest = 50 * gdblResizeHeight, .WidthRequest = 195 * gdblResizeWidth, .Aspect = Aspect.Fill, .Margin = ReturnResizedMargin(New Thickness(6, 90, 0, 0)), .Source = ImageSource.FromFile("Border.png")}
             ablSearchBox.Children.Add(imgSpellNameBracket)
             imgClearFields = New Image With {.ClassId = "imgClearFields", .HeightRequest = 47 * gdblResizeHeight, .WidthRequest = 82 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(210, 91, 0, 0)), .Source = ImageSource.FromFile("ClearFieldsButton.png")}
-            imgClearFields.gestureRecognizers.Add(tgrClearFields)
+            imgClearFields.GestureRecognizers.Add(tgrClearFields)
             ablSearchBox.Children.Add(imgClearFields)
 
             ' Animation is switched on up front, so the gif plays as soon as the image is made
@@ -182,7 +182,7 @@ Partial Public Class frmSpellListPage
             ablSearchBox.Children.Add(imgClearFieldsAnimate)
 
             imgSearch = New Image With {.ClassId = "imgSearch", .HeightRequest = 50 * gdblResizeHeight, .WidthRequest = 100 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(280, 100, 0, 0)), .Source = ImageSource.FromFile("SearchDefault.png")}
-            imgSearch.gestureRecognizers.Add(tgrSearch)
+            imgSearch.GestureRecognizers.Add(tgrSearch)
             ablSearchBox.Children.Add(imgSearch)
 
             ' Like the clear animation, this gif starts hidden with playback already on.
@@ -195,7 +195,7 @@ Partial Public Class frmSpellListPage
             ablSearchBox.Children.Add(txtNameValue)
 
             imgAddSpellsToFav = New Image With {.ClassId = "imgAddSpellsToFav", .IsVisible = False, .Source = ImageSource.FromFile("AddSpellsToFav.png"), .Aspect = Aspect.Fill, .HeightRequest = 30 * gdblResizeHeight, .WidthRequest = 150 * gdblResizeWidth, .Margin = ReturnResizedMargin(New Thickness(220, 150, 0, 0))}
-            imgAddSpellsToFav.gestureRecognizers.Add(tgrFavSpellsAdd)
+            imgAddSpellsToFav.GestureRecognizers.Add(tgrFavSpellsAdd)
             ablSearchBox.Children.Add(imgAddSpellsToFav)
             scvSearchSpellInfo = New ScrollView With {.ClassId = "scvSearchSpellInfo", .HeightRequest = 380 * gdblResizeHeight, .WidthRequest = 369 * gdblResizeWidth, .IsVisible = False, .Margin = ReturnResizedMargin(New Thickness(11, 160, 0, 0))}
             ablSearchBox.Children.Add(scvSearchSpellInfo)
@@ -211,7 +211,7 @@ Partial Public Class frmSpellListPage
             ablSearchBox.Children.Add(lblSortByDisplay)
 
             imgSort = New Image With {.ClassId = "imgSort", .IsVisible = False, .HeightRequest = 25 * gdblResizeHeight, .WidthRequest = 30 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(175, 155, 0, 0)), .Source = ImageSource.FromFile("SortButton.png")}
-            imgSort.gestureRecognizers.Add(tgrSort)
+            imgSort.GestureRecognizers.Add(tgrSort)
             ablSearchBox.Children.Add(imgSort)
 
             ' This list and scvSearchSpellList below share the same size and origin and both start
@@ -223,7 +223,7 @@ Partial Public Class frmSpellListPage
             ablSearchBox.Children.Add(scvSearchSpellList)
 
             imgSearchBackButton = New Image With {.ClassId = "imgSearchBackButton", .IsVisible = False, .HeightRequest = 53 * gdblResizeHeight, .WidthRequest = 149 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(128, 545, 0, 0)), .Source = ImageSource.FromFile("Back.png")}
-            imgSearchBackButton.gestureRecognizers.Add(tgrSearchSpellBack)
+            imgSearchBackButton.GestureRecognizers.Add(tgrSearchSpellBack)
             ablSearchBox.Children.Add(imgSearchBackButton)
 
             ' With zero size and a negative margin this picker never shows, so it cannot be
@@ -247,11 +247,11 @@ Partial Public Class frmSpellListPage
             ablFavoritesList.Children.Add(pkrFavoritesList)
 
             imgFavoritesNew = New Image With {.ClassId = "imgFavoritesNew", .HeightRequest = 40 * gdblResizeHeight, .WidthRequest = 63 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(275, 58, 0, 0)), .Source = ImageSource.FromFile("FavoriteNew.png")}
-            imgFavoritesNew.gestureRecognizers.Add(tgrFavNew)
+            imgFavoritesNew.GestureRecognizers.Add(tgrFavNew)
             ablFavoritesList.Children.Add(imgFavoritesNew)
 
             imgFavoritesDelete = New Image With {.ClassId = "imgFavoritesDelete", .IsVisible = False, .HeightRequest = 40 * gdblResizeHeight, .WidthRequest = 63 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(340, 58, 0, 0)), .Source = ImageSource.FromFile("FavoriteDelete.png")}
-            imgFavoritesDelete.gestureRecognizers.Add(tgrFavDelete)
+            imgFavoritesDelete.GestureRecognizers.Add(tgrFavDelete)
             ablFavoritesList.Children.Add(imgFavoritesDelete)
 
             imgFavSpellLevelBracket = New Image With {.ClassId = "imgFavSpellLevelBracket", .IsVisible = False, .HeightRequest = 35 * gdblResizeHeight, .WidthRequest = 230 * gdblResizeWidth, .Aspect = Aspect.Fill, .Margin = ReturnResizedMargin(New Thickness(40, 100, 0, 0)), .Source = ImageSource.FromFile("Button3.png")}
@@ -260,14 +260,14 @@ Partial Public Class frmSpellListPage
             ablFavoritesList.Children.Add(pkrFavSpellLevels)
 
             imgFavEditName = New Image With {.ClassId = "imgFavEditName", .IsVisible = False, .HeightRequest = 35 * gdblResizeHeight, .WidthRequest = 125 * gdblResizeWidth, .Aspect = Aspect.Fill, .Margin = ReturnResizedMargin(New Thickness(275, 100, 0, 0)), .Source = ImageSource.FromFile("EditNameButton.png")}
-            imgFavEditName.gestureRecognizers.Add(tgrFavEditName)
+            imgFavEditName.GestureRecognizers.Add(tgrFavEditName)
             ablFavoritesList.Children.Add(imgFavEditName)
 
             scvFavSpellInfo = New ScrollView With {.ClassId = "scvFavSpellInfo", .HeightRequest = 380 * gdblResizeHeight, .WidthRequest = 369 * gdblResizeWidth, .IsVisible = False, .Margin = ReturnResizedMargin(New Thickness(11, 135, 0, 0))}
             ablFavoritesList.Children.Add(scvFavSpellInfo)
 
             imgFavSpellDelete = New Image With {.ClassId = "imgFavSpellDelete", .IsVisible = False, .HeightRequest = 40 * gdblResizeHeight, .WidthRequest = 40 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(360, 135, 0, 0)), .Source = ImageSource.FromFile("RedX.png")}
-            imgFavSpellDelete.gestureRecognizers.Add(tgrFavDeleteSpell)
+            imgFavSpellDelete.GestureRecognizers.Add(tgrFavDeleteSpell)
             ablFavoritesList.Children.Add(imgFavSpellDelete)
 
             ' This list starts at the same point as scvFavSpellInfo above, so the two overlap when
@@ -279,7 +279,7 @@ Partial Public Class frmSpellListPage
             ablFavoritesList.Children.Add(scvFavSpellList)
 
             imgFavBackButton = New Image With {.ClassId = "imgFavBackButton", .IsVisible = False, .HeightRequest = 53 * gdblResizeHeight, .WidthRequest = 149 * gdblResizeWidth, .Aspect = Aspect.AspectFit, .Margin = ReturnResizedMargin(New Thickness(128, 545, 0, 0)), .Source = ImageSource.FromFile("Back.png")}
-            imgFavBackButton.gestureRecognizers.Add(tgrFavSpellBack)
+            imgFavBackButton.GestureRecognizers.Add(tgrFavSpellBack)
             ablFavoritesList.Children.Add(imgFavBackButton)
 
             ablBackground.Children.Add(ablFavoritesList)
@@ -306,10 +306,10 @@ Partial Public Class frmSpellListPage
             ' OK and Cancel are the same size on one row at top 200, with OK at left 150 and
             ' Cancel at left 275.
             imgInputBoxOK = New Image With {.ClassId = "imgInputBoxOK", .HeightRequest = 75 * gdblResizeHeight, .WidthRequest = 100 * gdblResizeWidth, .Aspect = Aspect.Fill, .Margin = ReturnResizedMargin(New Thickness(150, 200, 0, 0)), .Source = ImageSource.FromFile("ButtonOK.png")}
-            imgInputBoxOK.gestureRecognizers.Add(tgrInputBoxOK)
+            imgInputBoxOK.GestureRecognizers.Add(tgrInputBoxOK)
             ablInputBox.Children.Add(imgInputBoxOK)
             imgInputBoxCancel = New Image With {.ClassId = "imgInputBoxCancel", .HeightRequest = 75 * gdblResizeHeight, .WidthRequest = 100 * gdblResizeWidth, .Aspect = Aspect.Fill, .Margin = ReturnResizedMargin(New Thickness(275, 200, 0, 0)), .Source = ImageSource.FromFile("ButtonCancel.png")}
-            imgInputBoxCancel.gestureRecognizers.Add(tgrInputBoxCancel)
+            imgInputBoxCancel.GestureRecognizers.Add(tgrInputBoxCancel)
             ablInputBox.Children.Add(imgInputBoxCancel)
             ablBackground.Children.Add(ablInputBox)
             ' These raises come after every full-size layout has been added. Without them,

@@ -76,17 +76,17 @@ Partial Public Class frmSpellListPage
         End Try
     End Sub
 
-    Private Async Sub AddSpellstoFavsList(iFavListIndex As Integer)
+    Private Async Sub AddSpellsToFavsList(iFavListIndex As Integer)
         ' This sub adds a spells to the selected favorite list
 
         Dim rsFavList As New clsADOLite.Recordset
 
         Try
             Dim sFavListKey As String
-            Dim ssSQL As String
+            Dim sSQL As String
             Dim sFavListName As String
-            Dim ssMessage As String
-            Dim lmlSpellsKey As String
+            Dim sMessage As String
+            Dim sSpellsKey As String
             Dim arlSpellsKey() As String
 
             sFavListName = mstFavList(iFavListIndex).sDescription
@@ -103,12 +103,12 @@ Partial Public Class frmSpellListPage
             ' count the spells are added without a prompt.
             If pkrFavoritesList.Items.Count = 2 Then
                 If lvwSearchSpellList.IsVisible = False Or mlstsFavChecked.Count = 1 Then
-                    ssMessage = "Add spell to " & sFavListName & " list?"
+                    sMessage = "Add spell to " & sFavListName & " list?"
                 Else
-                    ssMessage = "Add selected spells to " & sFavListName & " list?"
+                    sMessage = "Add selected spells to " & sFavListName & " list?"
                 End If
 
-                If Await DisplayAlert(String.Empty, ssMessage, "Yes", "No") = False Then
+                If Await DisplayAlert(String.Empty, sMessage, "Yes", "No") = False Then
                     Exit Sub
                 End If
             End If
@@ -128,17 +128,17 @@ Partial Public Class frmSpellListPage
 
             ' Spells already on the list are skipped, so repeating an add never creates duplicate
             ' rows.
-            For Each lmlSpellsKey In arlSpellsKey
+            For Each sSpellsKey In arlSpellsKey
                 ' Check if the spell is already on the selected favorites list, if is on the list, then do nothing
 
-                ssSQL = "SELECT * FROM FavoriteSpells " & _
-              " WHERE FavoritesListKey=" & sFavListKey & " AND SpellsListKey=" & lmlSpellsKey & ";"
+                sSQL = "SELECT * FROM FavoriteSpells " & _
+              " WHERE FavoritesListKey=" & sFavListKey & " AND SpellsListKey=" & sSpellsKey & ";"
 
                 With rsFavList
-                    .Open(ssSQL, gadoCustomList)
+                    .Open(sSQL, gadoCustomList)
 
                     If .RecordCount = 0 Then
-                        gadoCustomList.Execute("INSERT INTO FavoriteSpells (FavoritesListKey,SpellsListKey) VALUES (" & sFavListKey & "," & lmlSpellsKey & ");")
+                        gadoCustomList.Execute("INSERT INTO FavoriteSpells (FavoritesListKey,SpellsListKey) VALUES (" & sFavListKey & "," & sSpellsKey & ");")
                     End If
 
                     ' The same recordset is reopened for every key, so it must be closed before
@@ -154,16 +154,16 @@ Partial Public Class frmSpellListPage
                 LoadFavoriteSpells(True)
             End If
 
-            ssMessage = "Spell"
+            sMessage = "Spell"
 
             ' The count includes spells that were already on the list and were skipped.
             If arlSpellsKey.Length > 1 Then
-                ssMessage &= "s"
+                sMessage &= "s"
             End If
 
-            ssMessage &= " added to " & sFavListName & " list."
+            sMessage &= " added to " & sFavListName & " list."
 
-            Await DisplayAlert(String.Empty, ssMessage, "Ok")
+            Await DisplayAlert(String.Empty, sMessage, "Ok")
 
         Catch ex As Exception
             CriticalError(ex)
@@ -173,8 +173,8 @@ Partial Public Class frmSpellListPage
     Private Async Sub imgFavSpellDelete_Tapped(sender As Object, e As Object)
         Try
             If Await DisplayAlert(String.Empty, "Are you sure you want to remove selected spells from this list?", "Yes", "No") = True Then
-                For Each lmlSpellsKey In mlstsFavSpellChecked
-                    gadoCustomList.Execute("DELETE FROM FavoriteSpells WHERE FavoritesListKey = " & mstFavList(pkrFavoritesList.SelectedIndex - 1).lKey.ToString & " AND SpellsListKey = " & lmlSpellsKey)
+                For Each sSpellsKey In mlstsFavSpellChecked
+                    gadoCustomList.Execute("DELETE FROM FavoriteSpells WHERE FavoritesListKey = " & mstFavList(pkrFavoritesList.SelectedIndex - 1).lKey.ToString & " AND SpellsListKey = " & sSpellsKey)
                 Next
 
                 LoadFavoriteSpells(False)
@@ -189,7 +189,7 @@ Partial Public Class frmSpellListPage
         Try
             ' Back from the help page: put back the filters and name that imgHelp_Tapped saved.
             If gbHelpPageNavigate Then
-                pkrSpellLevel.SelectedIndex = giLevlIndex
+                pkrSpellLevel.SelectedIndex = giLevelIndex
                 If geSpellFormat <> SpellFormats.eRifts Then pkrClass.SelectedIndex = giClassIndex
                 pkrSchool.SelectedIndex = giSchoolIndex
                 txtNameValue.Text = gsCustomSearch
@@ -204,7 +204,7 @@ Partial Public Class frmSpellListPage
         Try
             ' With one list the spells go straight to it; otherwise the hidden picker asks which list.
             If pkrSelectFavChar.Items.Count = 1 Then
-                AddSpellstoFavsList(0)
+                AddSpellsToFavsList(0)
             Else
                 pkrSelectFavChar.SelectedIndex = -1
                 pkrSelectFavChar.Focus()
@@ -240,7 +240,7 @@ Partial Public Class frmSpellListPage
 
     Private Structure Classes
         Dim sClassName As String
-        Dim lLkey As Long
+        Dim lKey As Long
     End Structure
 
     Private Structure FavoritesList
@@ -250,7 +250,7 @@ Partial Public Class frmSpellListPage
 
     Private Structure Schools
         Dim sSchoolName As String
-        Dim lLkey As Long
+        Dim lKey As Long
     End Structure
 
     Private Structure stGridSpellMetrics

@@ -125,7 +125,7 @@ Partial Public Class frmSpellListPage
 
             ' Picker and search state is saved to globals before navigating, so the help page can
             ' restore this screen. The class picker is skipped for Rifts.
-            giLevlIndex = pkrSpellLevel.SelectedIndex
+            giLevelIndex = pkrSpellLevel.SelectedIndex
             If geSpellFormat <> SpellFormats.eRifts Then giClassIndex = pkrClass.SelectedIndex
             giSchoolIndex = pkrSchool.SelectedIndex
             gsCustomSearch = txtNameValue.Text
@@ -505,7 +505,7 @@ Partial Public Class frmSpellListPage
     Private Sub LoadFavoriteSpells(bLoadAllSpells As Boolean)
 
         Dim adoList As New clsADOLite.Recordset
-        Dim SDL As New clsADOLite.Recordset
+        Dim adoSpells As New clsADOLite.Recordset
         Dim iSpellCnt As Integer
         Dim sSpellNames As String = String.Empty
 
@@ -596,17 +596,17 @@ Partial Public Class frmSpellListPage
                 End If
 
 
-                SDL.Open(sSpellInfo, gadoSpellsList)
+                adoSpells.Open(sSpellInfo, gadoSpellsList)
 
                 If pkrFavSpellLevels.Items.Count > 0 Then _
                     sSelectedLevel = pkrFavSpellLevels.SelectedItem.ToString.Substring(6).Trim
 
-                Do While SDL.EOF = False
-                    sSpellID = SDL.Fields("SpellsListKey").Value.ToString
-                    lSpellID = CLng(SDL.Fields("SpellsListKey").Value)
-                    sSpellName = SDL.Fields("SpellName").Value.ToString.Replace("`", "'")
+                Do While adoSpells.EOF = False
+                    sSpellID = adoSpells.Fields("SpellsListKey").Value.ToString
+                    lSpellID = CLng(adoSpells.Fields("SpellsListKey").Value)
+                    sSpellName = adoSpells.Fields("SpellName").Value.ToString.Replace("`", "'")
                     iSpellCnt += 1
-                    sLevel = SDL.Fields("Level").Value.ToString
+                    sLevel = adoSpells.Fields("Level").Value.ToString
                     ' Level 0 gets a name here, and that name must match the picker entries built
                     ' below for filtering to work.
                     If sLevel = "0" Then
@@ -631,10 +631,10 @@ Partial Public Class frmSpellListPage
                     If pkrFavSpellLevels.SelectedIndex = 0 Or sLevel = sSelectedLevel Then _
                         lvwFavSpellList.AddItem(sSpellName, "lblFavSpellList" & sSpellID, False)
 
-                    SDL.MoveNext()
+                    adoSpells.MoveNext()
                 Loop
 
-                SDL.Close()
+                adoSpells.Close()
 
                 lvwFavSpellList.GetItemCount()
                 ' An empty result, for example a level with no spells, hides the list.
@@ -693,7 +693,7 @@ Partial Public Class frmSpellListPage
 #Region "Custom Spell Lists"
 
     Private Sub lvwSpellList_ItemChceck(Checked As Boolean, TagValue As Object) _
-        Handles lvwSearchSpellList.ItemChceck
+        Handles lvwSearchSpellList.ItemCheck
 
         Dim sSpellID As String
         Dim iFavIndex As Integer
@@ -727,7 +727,7 @@ Partial Public Class frmSpellListPage
 
 #Region "Show Ad"
 
-    Private Sub ShowFullAdd()
+    Private Sub ShowFullAd()
 
         Try
 

@@ -99,19 +99,19 @@ Partial Public Class frmSpellListPage
 
     End Sub
 
-    Private Sub lvwFavSpellList_ItemChceck(Checked As Boolean, TagValue As Object) Handles lvwFavSpellList.ItemChceck
+    Private Sub lvwFavSpellList_ItemChceck(Checked As Boolean, TagValue As Object) Handles lvwFavSpellList.ItemCheck
 
         Try
 
             If TagValue.ToString.Length = 0 Then Exit Sub
 
-            Dim lsSpellName = TagValue.ToString.Substring(15)
+            Dim lsSpellID = TagValue.ToString.Substring(15)
 
             'Find favorite spell in checked list
-            Dim liFavSpIndex = mlstsFavSpellChecked.FindIndex(Function(s) s = lsSpellName)
+            Dim liFavSpIndex = mlstsFavSpellChecked.FindIndex(Function(s) s = lsSpellID)
             'If the favorite spell is not in the list, add it
             If liFavSpIndex = -1 Then
-                mlstsFavSpellChecked.Add(lsSpellName)
+                mlstsFavSpellChecked.Add(lsSpellID)
                 miFavoritesSpellDeleteCheckedCount += 1
 
                 'However, if it is found in the list, remove it
@@ -172,7 +172,7 @@ Partial Public Class frmSpellListPage
 
         Try
 
-            If pkrSelectFavChar.SelectedIndex > -1 Then AddSpellstoFavsList(pkrSelectFavChar.SelectedIndex)
+            If pkrSelectFavChar.SelectedIndex > -1 Then AddSpellsToFavsList(pkrSelectFavChar.SelectedIndex)
 
         Catch ex As Exception
             CriticalError(ex)

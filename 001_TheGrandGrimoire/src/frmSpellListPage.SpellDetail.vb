@@ -524,7 +524,7 @@ Partial Public Class frmSpellListPage
 
             For i = 0 To mstSchools.Length - 1
 
-                If lValue = mstSchools(i).lLkey Then
+                If lValue = mstSchools(i).lKey Then
 
                     sRet = mstSchools(i).sSchoolName
                     Exit For

@@ -34,7 +34,7 @@ Partial Public Class frmSpellListPage
                     sSQL = "SELECT * FROM Classes ORDER BY Class;"
                     .Open(sSQL, gadoSpellsList)
                     ReDim mstClasses(0)
-                    mstClasses(0).lLkey = 0
+                    mstClasses(0).lKey = 0
                     pkrClass.Items.Clear()
                     pkrClass.Items.Add("Class")
 
@@ -47,8 +47,8 @@ Partial Public Class frmSpellListPage
                         ' Slot 0 starts with key 0 and the array grows only once slot 0 holds a
                         ' positive key, so the first row fills slot 0 and mstClasses(n) pairs with
                         ' picker item n+1. This holds only while every ClassesKey is positive.
-                        If mstClasses(0).lLkey > 0 Then ReDim Preserve mstClasses(mstClasses.Length)
-                        mstClasses(mstClasses.Length - 1).lLkey = CLng(.Fields("ClassesKey").Value)
+                        If mstClasses(0).lKey > 0 Then ReDim Preserve mstClasses(mstClasses.Length)
+                        mstClasses(mstClasses.Length - 1).lKey = CLng(.Fields("ClassesKey").Value)
                         mstClasses(mstClasses.Length - 1).sClassName = sTemp
                         .MoveNext()
                     Loop
@@ -65,7 +65,7 @@ Partial Public Class frmSpellListPage
                 pkrSchool.Items.Clear()
                 pkrSchool.Items.Add("School")
                 ReDim mstSchools(0)
-                mstSchools(0).lLkey = 0
+                mstSchools(0).lKey = 0
                 Dim iLongestSchool As Integer = 0
                 Do While Not .EOF
                     sTemp = .Fields("School").Value.ToString
@@ -74,8 +74,8 @@ Partial Public Class frmSpellListPage
                     ' Same rule as the class array: slot 0 is reused for the first row, so
                     ' mstSchools(n) pairs with picker item n+1, provided every SchoolsKey is
                     ' positive.
-                    If mstSchools(0).lLkey > 0 Then ReDim Preserve mstSchools(mstSchools.Length)
-                    mstSchools(mstSchools.Length - 1).lLkey = CLng(.Fields("SchoolsKey").Value)
+                    If mstSchools(0).lKey > 0 Then ReDim Preserve mstSchools(mstSchools.Length)
+                    mstSchools(mstSchools.Length - 1).lKey = CLng(.Fields("SchoolsKey").Value)
                     mstSchools(mstSchools.Length - 1).sSchoolName = sTemp
                     .MoveNext()
                 Loop
@@ -309,7 +309,7 @@ Partial Public Class frmSpellListPage
             'School
             If pkrSchool.SelectedIndex > 0 Then
                 ' Picker item 0 is the "School" header, so picker index 3 maps to mstSchools(2).
-                sWhere = "Schools.SchoolsKey=" & mstSchools(pkrSchool.SelectedIndex - 1).lLkey.ToString
+                sWhere = "Schools.SchoolsKey=" & mstSchools(pkrSchool.SelectedIndex - 1).lKey.ToString
             End If
             'Spell Level
             If pkrSpellLevel.SelectedIndex > 0 Then
@@ -348,7 +348,7 @@ Partial Public Class frmSpellListPage
                     End If
                     ' Picker item 0 is the "Class" header, so picker index 1 maps to
                     ' mstClasses(0).
-                    sWhere &= "Classes.ClassesKey = " & mstClasses(pkrClass.SelectedIndex - 1).lLkey.ToString
+                    sWhere &= "Classes.ClassesKey = " & mstClasses(pkrClass.SelectedIndex - 1).lKey.ToString
                 End If
             End If
 
@@ -464,7 +464,7 @@ Partial Public Class frmSpellListPage
             imgAddSpellsToFav.IsVisible = True
             ablSearchBox.RaiseChild(imgAddSpellsToFav)
 
-            ShowFullAdd()
+            ShowFullAd()
         Catch ex As Exception
             CriticalError(ex)
         End Try
@@ -507,7 +507,7 @@ Partial Public Class frmSpellListPage
             scvFavSpellInfo.IsVisible = True
 
 
-            ShowFullAdd()
+            ShowFullAd()
         Catch ex As Exception
             CriticalError(ex)
         End Try

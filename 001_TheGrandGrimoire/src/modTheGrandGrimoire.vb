@@ -31,16 +31,16 @@ Public Module modTheGrandGrimoire
     Public Structure stSpellBooks
         Public sSpellBookName As String
         Public srcImageSource As ImageSource
-        Public srcHightlightSource As ImageSource
+        Public srcHighlightSource As ImageSource
         Public srcTransSource As ImageSource
         Public sDatabasePath As String
         Public eSpellFormat As SpellFormats
-        Public Sub New(sBookName As String, srcImage As ImageSource, srcHightlight As ImageSource, srcTransImage As ImageSource, sDatabase As String, eFormat As SpellFormats)
+        Public Sub New(sBookName As String, srcImage As ImageSource, srcHighlight As ImageSource, srcTransImage As ImageSource, sDatabase As String, eFormat As SpellFormats)
             sSpellBookName = sBookName
             srcImageSource = srcImage
             sDatabasePath = sDatabase
             eSpellFormat = eFormat
-            srcHightlightSource = srcHightlight
+            srcHighlightSource = srcHighlight
             srcTransSource = srcTransImage
         End Sub
     End Structure
@@ -79,7 +79,7 @@ Public Module modTheGrandGrimoire
     Public gsBackgroundsIndex(4) As String
     Public giBackgroundKey As Integer
 
-    Public giLevlIndex As Integer
+    Public giLevelIndex As Integer
     Public giClassIndex As Integer
     Public giSchoolIndex As Integer
 

@@ -15,7 +15,7 @@ Public Class ListViewControl
   Public Event GetItemCountEvent As EventHandler
 
   Public Event ItemClick(ByVal TagValue As Object)
-  Public Event ItemChceck(ByVal Checked As Boolean, ByVal TagValue As Object)
+  Public Event ItemCheck(ByVal Checked As Boolean, ByVal TagValue As Object)
 #End Region
 
 #Region "Public Property"
@@ -54,7 +54,7 @@ Public Class ListViewControl
   End Sub
 
   Public Sub ProcessItemCheck(ByVal Checked As Boolean, ByVal TagValue As Object)
-    RaiseEvent ItemChceck(Checked, TagValue)
+    RaiseEvent ItemCheck(Checked, TagValue)
   End Sub
 
   ''' <summary>
