@@ -37,7 +37,7 @@ namespace DBFileLocation.Droid
             string sResults;
             string sRecord;
             string sRecord2;
-            string[] sFileCount = null;
+            string[] sDiskVerFile = null;
             string[] sVerFile;
             SqliteConnection connDB = null;
 
@@ -71,14 +71,14 @@ namespace DBFileLocation.Droid
                         sReader.Close();
 
                         //Read in the current version file on disk.
-                        string conDBFile = File.ReadAllText(sVerPath).Replace("\r\n", "\n");
+                        string sDiskResults = File.ReadAllText(sVerPath).Replace("\r\n", "\n");
                         sResults = sResults.Replace("\r\n", "\n");
 
-                        sFileCount = conDBFile.Split('\n');
+                        sDiskVerFile = sDiskResults.Split('\n');
                         sVerFile = sResults.Split('\n');
-                        for (iCount = 0; iCount < sFileCount.Length; iCount++)
+                        for (iCount = 0; iCount < sDiskVerFile.Length; iCount++)
                         {
-                            sRecord = sFileCount[iCount];
+                            sRecord = sDiskVerFile[iCount];
                             // StartsWith matches by prefix, so a file whose name begins with
                             // another file's name also matches that file's line.
                             if (sRecord.StartsWith(sFile))
@@ -94,7 +94,7 @@ namespace DBFileLocation.Droid
                                         // on-disk file records it once the copy is made.
                                         if (!sRecord.Substring(sFile.Length + 1).Equals(sRecord2.Substring(sFile.Length + 1)))
                                         {
-                                            sFileCount[iCount] = sVerFile[jCount];
+                                            sDiskVerFile[iCount] = sVerFile[jCount];
                                             bUpdateDB = true; //Setup the databases again.
                                         }
                                     }
@@ -103,9 +103,9 @@ namespace DBFileLocation.Droid
                         }
                         if (!bFound)
                         {
-                            Array.Resize(ref sFileCount, sFileCount.Length + 1);
-                            sFileCount[sFileCount.Length - 1] = sFile + "=0.0.0.0";
-                            File.WriteAllLines(sVerPath, sFileCount);
+                            Array.Resize(ref sDiskVerFile, sDiskVerFile.Length + 1);
+                            sDiskVerFile[sDiskVerFile.Length - 1] = sFile + "=0.0.0.0";
+                            File.WriteAllLines(sVerPath, sDiskVerFile);
                         }
                     }
                     streamVerFile.Close();
@@ -122,7 +122,7 @@ namespace DBFileLocation.Droid
                     streamInRCFile.CopyTo(writeStreamRC);
                     streamInRCFile.Close ();
                     writeStreamRC.Close ();
-                    if (bUpdateDB && sFileCount != null) File.WriteAllLines(sVerPath, sFileCount);
+                    if (bUpdateDB && sDiskVerFile != null) File.WriteAllLines(sVerPath, sDiskVerFile);
                 }
 
                 // The connection is only constructed here, not opened; callers open it themselves.

@@ -34,8 +34,8 @@ namespace ErrorReport.Droid
             // file, which is appended to.
             string sFilename = $"Error_{DateTime.Now.ToString("yyyyMMdd_HH_mm_ss")}.txt";
             string destFile = System.IO.Path.Combine(sSource, sFilename);
-            var mctxContext = Android.App.Application.Context;
-            var mctxInfo = mctxContext.PackageManager.GetPackageInfo(mctxContext.PackageName, 0);
+            var ctxContext = Android.App.Application.Context;
+            var pkgInfo = ctxContext.PackageManager.GetPackageInfo(ctxContext.PackageName, 0);
 
             /// * * * * * * * * * * * * * * * * * * * * * * * * * 
             ///
@@ -52,7 +52,7 @@ namespace ErrorReport.Droid
                 writer.WriteLine(sMessage + "\n");
                 writer.WriteLine("OS: Android\n");
                 writer.WriteLine($"OS Version: {Android.OS.Build.VERSION.Release}\n");
-                writer.WriteLine($"App Version: {mctxInfo.VersionName}");
+                writer.WriteLine($"App Version: {pkgInfo.VersionName}");
                 writer.Close();
             }
 

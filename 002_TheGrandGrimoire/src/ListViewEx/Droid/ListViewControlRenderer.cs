@@ -172,12 +172,10 @@ namespace ListViewEx.Droid
             try
             {
                 GridLayout.Spec csRow = GridLayout.InvokeSpec(grdCurrent.RowCount - 1, 1);
-                // Go by the specs, not the names: glDescription places the checkbox in csCol1 and
-                // glView places the text in csCol2.
-                GridLayout.LayoutParams glDescription = new GridLayout.LayoutParams(csRow, csCol1);
-                GridLayout.LayoutParams glView = new GridLayout.LayoutParams(csRow, csCol2);
-                grdCurrent.AddView(chkCurrent, glDescription);
-                grdCurrent.AddView(txbDescription, glView);
+                GridLayout.LayoutParams glCheckBox = new GridLayout.LayoutParams(csRow, csCol1);
+                GridLayout.LayoutParams glText = new GridLayout.LayoutParams(csRow, csCol2);
+                grdCurrent.AddView(chkCurrent, glCheckBox);
+                grdCurrent.AddView(txbDescription, glText);
                 Xamarin.Forms.Device.BeginInvokeOnMainThread(() =>
                 {
                 });
@@ -195,12 +193,12 @@ namespace ListViewEx.Droid
         private Color GetSolidColorBrush(string sHex)
         {
             sHex = sHex.Replace("#", string.Empty);
-            byte fa = (byte)(Convert.ToUInt32(sHex.Substring(0, 2), 16));
+            byte alpha = (byte)(Convert.ToUInt32(sHex.Substring(0, 2), 16));
             byte red = (byte)(Convert.ToUInt32(sHex.Substring(2, 2), 16));
             byte green = (byte)(Convert.ToUInt32(sHex.Substring(4, 2), 16));
             byte blue = (byte)(Convert.ToUInt32(sHex.Substring(6, 2), 16));
             // Android.Graphics.Color takes red, green, blue, then alpha.
-            return new Android.Graphics.Color(red, green, blue, fa);
+            return new Android.Graphics.Color(red, green, blue, alpha);
         }
 
         public void ItemCount(object sender, object e)
@@ -271,10 +269,10 @@ namespace ListViewEx.Droid
         {
             grdCurrent.RowCount += 1;
             GridLayout.Spec csRow = GridLayout.InvokeSpec(grdCurrent.RowCount - 1, 1);
-            GridLayout.LayoutParams glDescription = new GridLayout.LayoutParams(csRow, csCol1);
-            GridLayout.LayoutParams glView = new GridLayout.LayoutParams(csRow, csCol2);
-            grdCurrent.AddView(chkCurrent, glDescription);
-            grdCurrent.AddView(txbCurrent, glView);
+            GridLayout.LayoutParams glCheckBox = new GridLayout.LayoutParams(csRow, csCol1);
+            GridLayout.LayoutParams glText = new GridLayout.LayoutParams(csRow, csCol2);
+            grdCurrent.AddView(chkCurrent, glCheckBox);
+            grdCurrent.AddView(txbCurrent, glText);
         }
 
         protected override Java.Lang.Object DoInBackground(params Java.Lang.Object[] @params)

@@ -180,17 +180,17 @@ namespace TheGrandGrimoire.Droid
         void LoadLegalDocuments()
         {
             string sText;
-            Context cxtt = Android.App.Application.Context;
+            Context ctxContext = Android.App.Application.Context;
             try
             {
                 //Get the Terms of Use
-                StreamReader sr = new StreamReader(cxtt.Assets.Open("TermsOfUse.txt"));
+                StreamReader sr = new StreamReader(ctxContext.Assets.Open("TermsOfUse.txt"));
                 // The texts are read into App statics before LoadApplication, so pages can show
                 // them at once. If the first file fails, the second is not read.
                 App.TermsOfUse = sr.ReadToEnd();
                 sr.Close();
                 //Get the Privacy Policy
-                StreamReader sr2 = new StreamReader(cxtt.Assets.Open("PrivacyPolicy.txt"));
+                StreamReader sr2 = new StreamReader(ctxContext.Assets.Open("PrivacyPolicy.txt"));
                 App.PrivacyPolicy = sr2.ReadToEnd();
                 sr2.Close();
             }

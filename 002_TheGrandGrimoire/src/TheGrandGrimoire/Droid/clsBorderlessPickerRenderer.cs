@@ -84,7 +84,7 @@ namespace TheGrandGrimoire.Droid
         /// <param name="e">E.</param>
         void OnElementFontResizeRequested(object sender, EventArgs e)
         {
-            clsBorderlessPicker pickel;
+            clsBorderlessPicker pkrCurrent;
             int iMaxChars;
             double dblCurrentSize;
             double dblMaxWidth;
@@ -93,30 +93,30 @@ namespace TheGrandGrimoire.Droid
 
             try
             {
-                pickel = (clsBorderlessPicker)sender;
+                pkrCurrent = (clsBorderlessPicker)sender;
 
-                iMaxChars = pickel.MaxWidthItem;
-                dblCurrentSize = pickel.CurrentFontSize;
+                iMaxChars = pkrCurrent.MaxWidthItem;
+                dblCurrentSize = pkrCurrent.CurrentFontSize;
 
                 // A run of "W" characters, MaxWidthItem long, stands in for the widest possible
                 // item; for example 5 gives "WWWWW".
                 sText = new string(Convert.ToChar("W"), iMaxChars);
 
-                dblMaxWidth = pickel.WidthRequest;
+                dblMaxWidth = pkrCurrent.WidthRequest;
 
-                dblSize = MeasureTextSize(sText, pickel.WidthRequest, dblCurrentSize, "Arial").Width;
+                dblSize = MeasureTextSize(sText, pkrCurrent.WidthRequest, dblCurrentSize, "Arial").Width;
                 // The size drops one unit per pass until the text fits. MeasureTextSize is given
                 // WidthRequest as an AtMost limit, so text that does not fit measures the whole
                 // width.
                 while (dblSize >= (int)dblMaxWidth)
                 {
                     dblCurrentSize--;
-                    dblSize = MeasureTextSize(sText, pickel.WidthRequest, dblCurrentSize, "Arial").Width;
+                    dblSize = MeasureTextSize(sText, pkrCurrent.WidthRequest, dblCurrentSize, "Arial").Width;
                 }
 
                 // The size is truncated to a whole number, for example 13.7 becomes 13, and the
                 // control and element are kept in agreement.
-                pickel.CurrentFontSize = (int)(dblCurrentSize);
+                pkrCurrent.CurrentFontSize = (int)(dblCurrentSize);
                 Control.TextSize = (float)(int)(dblCurrentSize);
 
             }
