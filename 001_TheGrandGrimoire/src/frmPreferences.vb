@@ -82,7 +82,7 @@ Public Class frmPreferences
 
             If giBackgroundKey = 0 Then
                 imgPreview.Source = ImageSource.FromFile("Background.jpg")
-            ElseIf giBackgroundKey = 6 Then
+            ElseIf giBackgroundKey = CUST_BACKGROUND_KEY Then
                 ' A custom background is previewed from the format kept in stored settings.
                 msCustBackFormat = gstPurchasedFormats.sCustomBackFormat
                 Call LoadCustomGraphic()
@@ -366,7 +366,7 @@ Public Class frmPreferences
 
             If pkrBackgrounds.SelectedIndex = 0 Then
                 imgPreview.Source = ImageSource.FromFile("Background.jpg")
-            ElseIf pkrBackgrounds.SelectedIndex = 6 Then
+            ElseIf pkrBackgrounds.SelectedIndex = CUST_BACKGROUND_KEY Then
                 ' An empty result means no picture was chosen. The picker then goes back to the
                 ' last index that was confirmed, and the stored format is kept.
                 Dim sPickedFormat As String = Await DependencyService.Get(Of IPicturePicker)().GetImageFromGallery()

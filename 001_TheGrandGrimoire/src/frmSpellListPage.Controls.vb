@@ -31,7 +31,7 @@ Partial Public Class frmSpellListPage
             ' All three tests must hold for the optional background to replace the default. A key
             ' of 0 or 6 always keeps Background.jpg. The key is one-based, so key 3 reads
             ' gsBackgroundsIndex(2).
-            If giBackgroundKey > 0 And gstPurchasedFormats.bAll And giBackgroundKey <> 6 Then
+            If giBackgroundKey > 0 And gstPurchasedFormats.bAll And giBackgroundKey <> CUST_BACKGROUND_KEY Then
 
                 srcBackground = "OptBackground" + gsBackgroundsIndex(giBackgroundKey - 1) + ".jpg"
 

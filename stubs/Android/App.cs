@@ -1,5 +1,6 @@
 // Stand-in for Mono.Android's Android.App and Android.Content: one app context whose files live in the
-// device's data folder, activities started by the device, and alert dialogs shown on its screen.
+// device's data folder, activities started by the device, and alert dialogs shown on its screen; with the
+// framework attribute id that a dialog's icon names.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -12,6 +13,17 @@ using Android.OS;
 using Android.Util;
 using Android.Views;
 using StandIn;
+
+namespace Android
+{
+    public sealed class Resource
+    {
+        public sealed class Attribute
+        {
+            public const int AlertDialogIcon = 16843605;
+        }
+    }
+}
 
 namespace Android.App
 {

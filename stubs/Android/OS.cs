@@ -14,7 +14,7 @@ namespace Android.OS
 
     public interface IBinder { }
 
-    public enum BuildVersionCodes { Q = 29 }
+    public enum BuildVersionCodes { N = 24, Q = 29 }
 
     public static class Build
     {

@@ -113,7 +113,7 @@ namespace ErrorReport.Droid
             sError = sError + System.Environment.NewLine + "The app has suffered a critical error & has been reported, it may try to continue run.";
             // GetActivity returns null when no running activity is found.
             Show_Dialog ShowDialog = new Show_Dialog(GetActivity());
-            ShowDialog.ShowDialog("Error", sError, false, false, Show_Dialog.MessageResult.OK, Show_Dialog.MessageResult.NONE, Show_Dialog.MessageResult.NONE, 16843605);
+            ShowDialog.ShowDialog("Error", sError, false, false, Show_Dialog.MessageResult.OK, Show_Dialog.MessageResult.NONE, Show_Dialog.MessageResult.NONE, Resource.Attribute.AlertDialogIcon);
         }
 
         /// <summary>

@@ -47,7 +47,7 @@ namespace TheGrandGrimoire.Droid
         {
             // API 24 added the overload that takes flags. Older versions use the single-argument
             // call, which is obsolete, so warning 618 is disabled.
-            if ((int)Android.OS.Build.VERSION.SdkInt >= 24)
+            if (Android.OS.Build.VERSION.SdkInt >= Android.OS.BuildVersionCodes.N)
             {
                 return Android.Text.Html.FromHtml(source, FromHtmlOptions.ModeLegacy);
             }
