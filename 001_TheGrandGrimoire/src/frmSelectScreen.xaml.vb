@@ -116,7 +116,7 @@ Public Class frmSelectScreen
 
 #Region "Load Database"
     Private Function LoadDatabase() As Boolean
-        Dim bReturn As Boolean = False, rsTest As New clsADOLite.Recordset
+        Dim bReturn As Boolean = False
         Try
             'Setup the spell lists and custom spells lists and connection
             gadoSpellsList = New clsADOLite.Connection

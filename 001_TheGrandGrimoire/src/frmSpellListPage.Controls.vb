@@ -2,8 +2,6 @@ Imports Xamarin.Essentials
 Imports Xamarin.Forms
 Imports Xamarin.Forms.Xaml
 
-Imports TheGrandGrimoire.frmSpellListPage.FilterType
-Imports TheGrandGrimoire.frmSpellListPage.EntryBoxName
 Imports TheGrandGrimoire.ListViewEx
 
 Partial Public Class frmSpellListPage

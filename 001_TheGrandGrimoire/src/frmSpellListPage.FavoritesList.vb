@@ -2,7 +2,6 @@
 
 Imports Xamarin.Forms
 Imports Newtonsoft.Json
-Imports TheGrandGrimoire.clsConstants
 Imports Microsoft.Data.Sqlite
 
 #End Region

@@ -188,7 +188,7 @@ Partial Public Class frmSpellListPage
 
         Try
 
-            Dim lbIsFileMemStream = Await LoadCustomBackground(gstPurchasedFormats.sCustomBackFormat)
+            Await LoadCustomBackground(gstPurchasedFormats.sCustomBackFormat)
 
             imgPageBackground.Source = ImageSource.FromStream(AddressOf GetFileMemStream)
 

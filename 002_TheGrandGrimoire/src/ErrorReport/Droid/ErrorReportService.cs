@@ -58,7 +58,6 @@ namespace ErrorReport.Droid
 
             try
             {
-                WebRequest request = WebRequest.Create($"ftp://www.errorreports.example/tggerror/{sFilename}");
                 FtpWebRequest requestFTPUploader = (FtpWebRequest)WebRequest.Create($"ftp://www.errorreports.example/tggerror/{sFilename}");
                 // The report account is a setting of the device, not part of the app.
                 requestFTPUploader.Credentials = new NetworkCredential(System.Environment.GetEnvironmentVariable("FTP_USERNAME"), System.Environment.GetEnvironmentVariable("FTP_PASSWORD"));
@@ -85,7 +84,6 @@ namespace ErrorReport.Droid
                 fs.Close();
                 rs.Close();
                 FtpWebResponse uploadResponse = (FtpWebResponse)requestFTPUploader.GetResponse();
-                string value = uploadResponse.StatusDescription;
                 uploadResponse.Close();
             }
             catch (System.Exception)

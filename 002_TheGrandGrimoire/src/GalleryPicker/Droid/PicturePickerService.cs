@@ -104,7 +104,7 @@ namespace GalleryPicker.Droid
             {
                 // sFile is a name inside the same Assets folder that GetImageFromGallery writes
                 // to.
-                FileStream fs = new FileStream($"{System.IO.Path.Combine(System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments), "Assets"), sFile)}", FileMode.Open, FileAccess.Read);
+                FileStream fs = new FileStream(System.IO.Path.Combine(System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments), "Assets"), sFile), FileMode.Open, FileAccess.Read);
                 // The whole file is copied into memory so the returned stream does not hold the
                 // file open; Convert.ToInt32 throws past 2 GB and the method then returns null.
                 Byte[] sb = new Byte[Convert.ToInt32(fs.Length)];

@@ -99,12 +99,12 @@ namespace ListViewEx.Droid
                 chkBox.SetHighlightColor(mclrForeColor);
                 // ItemTag is handed back unchanged by both handlers below, so it identifies the
                 // item to the shared control.
-                chkBox.Tag = (Java.Lang.Object)ctlCurrent.ItemTag;
+                chkBox.Tag = ctlCurrent.ItemTag;
                 // RowCount is read before the increment below, so the label is zero based and
                 // padded: the eighth item gets "0007".
                 txbOrder.Text = mgrdContent.RowCount.ToString("0000");
                 txbView.Text = ctlCurrent.Value;
-                txbView.Tag = (Java.Lang.Object)ctlCurrent.ItemTag;
+                txbView.Tag = ctlCurrent.ItemTag;
                 txbView.SetTextColor(mclrForeColor);
                 txbView.TextSize = (float)ctlCurrent.FontSize;
                 if (ctlCurrent.FontBold)
@@ -180,9 +180,9 @@ namespace ListViewEx.Droid
                 {
                 });
             }
-            catch (Java.Lang.Exception ex)
+            catch (Java.Lang.Exception)
             {
-                var sError = ex.Message;
+                // A row that cannot be placed is left out.
             }
         }
 

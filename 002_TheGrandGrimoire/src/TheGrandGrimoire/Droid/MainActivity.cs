@@ -59,7 +59,7 @@ namespace TheGrandGrimoire.Droid
                 // Only the first character of the release string is read, so "10" reads as 1.
                 if (Convert.ToInt32(Build.VERSION.Release.Substring(0, 1)) > 5 || bLowPower)
                 {
-                    App.ScreenWidth = Convert.ToInt32((Resources.DisplayMetrics.WidthPixels / Resources.DisplayMetrics.Density));
+                    App.ScreenWidth = Convert.ToInt32(Resources.DisplayMetrics.WidthPixels / Resources.DisplayMetrics.Density);
                     App.ScreenHeight = Convert.ToInt32(Resources.DisplayMetrics.HeightPixels / Resources.DisplayMetrics.Density);
                 }
                 else

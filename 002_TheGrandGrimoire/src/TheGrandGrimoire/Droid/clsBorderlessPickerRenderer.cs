@@ -100,7 +100,7 @@ namespace TheGrandGrimoire.Droid
 
                 // A run of "W" characters, MaxWidthItem long, stands in for the widest possible
                 // item; for example 5 gives "WWWWW".
-                sText = new string(Convert.ToChar("W"), iMaxChars);
+                sText = new string('W', iMaxChars);
 
                 dblMaxWidth = pkrCurrent.WidthRequest;
 
@@ -116,8 +116,8 @@ namespace TheGrandGrimoire.Droid
 
                 // The size is truncated to a whole number, for example 13.7 becomes 13, and the
                 // control and element are kept in agreement.
-                pkrCurrent.CurrentFontSize = (int)(dblCurrentSize);
-                Control.TextSize = (float)(int)(dblCurrentSize);
+                pkrCurrent.CurrentFontSize = (int)dblCurrentSize;
+                Control.TextSize = (int)dblCurrentSize;
 
             }
             catch (Exception ex)

@@ -23,9 +23,8 @@ namespace AdControlInterstitial.Droid.DependencyServices
 
         public AdInterstitial_Droid()
         {
-            if ((miadCurrent != null))
+            if (miadCurrent != null)
             {
-                var adUnitId = miadCurrent.AdUnitId;
                 LoadAd();
             }
         }
