@@ -235,7 +235,7 @@ Partial Public Class frmSpellListPage
 
     Private Sub chkSpells_CheckChanged(sender As Object, e As CheckedChangedEventArgs)
         ' The check box's ClassId carries the same "lblSpellList" + key tag as a list row.
-        lvwSpellList_ItemChceck(e.Value, CType(sender, CheckBox).ClassId)
+        lvwSpellList_ItemCheck(e.Value, CType(sender, CheckBox).ClassId)
     End Sub
 
     Private Structure Classes

@@ -691,7 +691,7 @@ Partial Public Class frmSpellListPage
 
 #Region "Custom Spell Lists"
 
-    Private Sub lvwSpellList_ItemChceck(Checked As Boolean, TagValue As Object) _
+    Private Sub lvwSpellList_ItemCheck(Checked As Boolean, TagValue As Object) _
         Handles lvwSearchSpellList.ItemCheck
 
         Dim sSpellID As String

@@ -99,7 +99,7 @@ Partial Public Class frmSpellListPage
 
     End Sub
 
-    Private Sub lvwFavSpellList_ItemChceck(Checked As Boolean, TagValue As Object) Handles lvwFavSpellList.ItemCheck
+    Private Sub lvwFavSpellList_ItemCheck(Checked As Boolean, TagValue As Object) Handles lvwFavSpellList.ItemCheck
 
         Try
 
